@@ -614,8 +614,38 @@ Public Class CadHelper
         Return surfaces
     End Function
 
+    ''' <summary>
+    ''' Joins the product's surfaces in objects (cutters in SubtracttColor left out) into one solid in
+    ''' block, which takes their place in objects. Without surfaces nothing happens; when no solid
+    ''' can be made, an error block is set and the surfaces stay.
+    ''' </summary>
     Public Shared Sub SurfacesToSolids(ByRef objects As List(Of DBObject), ByVal block As BlockTableRecord, ByVal errorModsp As BlockTableRecord, ByVal ta As Transaction, ByVal product As Xbim.Ifc2x3.Kernel.IfcProduct, Optional eraseHelpObjects As Boolean = True)
+        Dim surfaces As List(Of Surface) = GetAllInstances(Of Surface)(objects).Where(Function(s) Not s.IsDisposed AndAlso Not s.IsErased AndAlso s.Color <> SubtracttColor).ToList
+        If surfaces.Count = 0 Then Exit Sub
 
+        Dim solid As New Solid3d
+        Try
+            Dim limits As New DBObjectCollection
+            For Each sfc As Surface In surfaces
+                limits.Add(sfc)
+            Next
+            solid.CreateSculptedSolid(limits)
+            solid.LayerId = surfaces(0).LayerId
+            block.AppendEntity(solid)
+            ta.AddNewlyCreatedDBObject(solid, True)
+
+            objects = objects.Where(Function(o) Not surfaces.Contains(TryCast(o, Surface))).ToList
+            objects.Add(solid)
+            If eraseHelpObjects Then
+                For Each sfc As Surface In surfaces
+                    Dim ent As Entity = sfc
+                    DisposeElement(ent, ta)
+                Next
+            End If
+        Catch ex As Exception
+            TORTERIO_IFC.SetErrorBlock(ta, errorModsp, Nothing, product, ex.ToString)
+            DisposeElement(solid, ta, True)
+        End Try
     End Sub
 
     ''' <summary>

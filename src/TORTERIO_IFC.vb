@@ -1043,7 +1043,7 @@ Public Class TORTERIO_IFC
                 If mappedItem Is Nothing Then
                 ElseIf TypeOf mappedItem Is IfcFacetedBrep Then
                     Dim fb As IfcFacetedBrep = mappedItem
-                    Dim facetedBrepElements As List(Of DBObject) = IfcBrepToCad(product, fb, matrix, modsp, ta, layerId)
+                    Dim facetedBrepElements As List(Of DBObject) = IfcBrepToCad(product, fb, m, modsp, ta, layerId)
                     If Not facetedBrepElements Is Nothing AndAlso facetedBrepElements.Count > 0 Then
                         AcadObjects.AddRange(facetedBrepElements)
                     End If
