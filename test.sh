@@ -2,6 +2,6 @@
 # Builds every project (the tests reference all of them) and runs all tests one after another.
 set -e
 cd "$(dirname "$0")"
-dotnet build tests/CYSALIN.Tests.vbproj -nologo -v q
+dotnet build tests/CYSALIN.Tests.vbproj -nologo -v q -clp:ErrorsOnly
 cd bin/Tests
 MONO_IOMAP=all xvfb-run -a mono xunit.console.exe CYSALIN.Tests.dll -parallel none -noappdomain
