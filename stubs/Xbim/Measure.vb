@@ -103,25 +103,6 @@ Namespace Xbim.Ifc2x3.MeasureResource
         End Operator
     End Structure
 
-    Public Structure IfcPlaneAngleMeasure : Implements IExpressValue
-        Public ReadOnly Property Value As Double
-        Public ReadOnly Property HasValue As Boolean
-        Public Sub New(v As Double)
-            Value = v : HasValue = True
-        End Sub
-        Public Function Raw() As Object Implements IExpressValue.Raw
-            Return If(HasValue, CObj(Value), Nothing)
-        End Function
-        Public Overrides Function ToString() As String
-            Return If(HasValue, Value.ToString(), "")
-        End Function
-        Public Shared Widening Operator CType(v As IfcPlaneAngleMeasure) As Double
-            Return v.Value
-        End Operator
-        Public Shared Widening Operator CType(v As Double) As IfcPlaneAngleMeasure
-            Return New IfcPlaneAngleMeasure(v)
-        End Operator
-    End Structure
 
     Public Structure IfcParameterValue : Implements IExpressValue
         Public ReadOnly Property Value As Double
@@ -163,45 +144,7 @@ Namespace Xbim.Ifc2x3.MeasureResource
         End Operator
     End Structure
 
-    Public Structure IfcInteger : Implements IExpressValue
-        Public ReadOnly Property Value As Long
-        Public ReadOnly Property HasValue As Boolean
-        Public Sub New(v As Long)
-            Value = v : HasValue = True
-        End Sub
-        Public Function Raw() As Object Implements IExpressValue.Raw
-            Return If(HasValue, CObj(Value), Nothing)
-        End Function
-        Public Overrides Function ToString() As String
-            Return If(HasValue, Value.ToString(), "")
-        End Function
-        Public Shared Widening Operator CType(v As IfcInteger) As Long
-            Return v.Value
-        End Operator
-        Public Shared Widening Operator CType(v As Long) As IfcInteger
-            Return New IfcInteger(v)
-        End Operator
-    End Structure
 
-    Public Structure IfcBoolean : Implements IExpressValue
-        Public ReadOnly Property Value As Boolean
-        Public ReadOnly Property HasValue As Boolean
-        Public Sub New(v As Boolean)
-            Value = v : HasValue = True
-        End Sub
-        Public Function Raw() As Object Implements IExpressValue.Raw
-            Return If(HasValue, CObj(Value), Nothing)
-        End Function
-        Public Overrides Function ToString() As String
-            Return If(HasValue, Value.ToString(), "")
-        End Function
-        Public Shared Widening Operator CType(v As IfcBoolean) As Boolean
-            Return v.Value
-        End Operator
-        Public Shared Widening Operator CType(v As Boolean) As IfcBoolean
-            Return New IfcBoolean(v)
-        End Operator
-    End Structure
 
     Public Enum IfcUnitEnum
         ABSORBEDDOSEUNIT
