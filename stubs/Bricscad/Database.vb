@@ -42,21 +42,6 @@ Namespace Teigha.Colors
                 Return CShort(Enumerable.Range(1, 9).OrderBy(Function(i) Enumerable.Range(0, 3).Sum(Function(k) (Aci(i)(k) - rgb(k)) ^ 2)).First())
             End Get
         End Property
-        Public ReadOnly Property Red As Byte
-            Get
-                Return CByte(rgb(0))
-            End Get
-        End Property
-        Public ReadOnly Property Green As Byte
-            Get
-                Return CByte(rgb(1))
-            End Get
-        End Property
-        Public ReadOnly Property Blue As Byte
-            Get
-                Return CByte(rgb(2))
-            End Get
-        End Property
         Public Shared Operator =(a As Color, b As Color) As Boolean
             If a Is Nothing OrElse b Is Nothing Then Return a Is b
             Return a.ToString = b.ToString
@@ -86,11 +71,6 @@ Namespace Teigha.Colors
         Public Sub New(alpha As Byte)
             a = alpha : isSet = True
         End Sub
-        Public ReadOnly Property Alpha As Byte
-            Get
-                Return If(isSet, a, CByte(255))
-            End Get
-        End Property
         Public Overrides Function ToString() As String
             Return If(isSet, "(" & a & ")", "ByLayer")
         End Function

@@ -282,14 +282,8 @@ Namespace Teigha.DatabaseServices
                 Return V.Count
             End Get
         End Property
-        Public Function GetPoint2dAt(index As Integer) As Point2d
-            Return V(index)
-        End Function
         Public Function GetPoint3dAt(index As Integer) As Point3d
             Return New Point3d(V(index).X, V(index).Y, 0).TransformBy(Ecs)
-        End Function
-        Public Function GetBulgeAt(index As Integer) As Double
-            Return B(index)
         End Function
         Public Sub SetBulgeAt(index As Integer, bulge As Double)
             B(index) = bulge
@@ -443,9 +437,6 @@ Namespace Teigha.DatabaseServices
         End Sub
         Public Function GetVertexAt(vertexIndex As Short) As Point3d
             Return P(vertexIndex)
-        End Function
-        Public Function IsEdgeVisibleAt(edgeIndex As Short) As Boolean
-            Return Vis(edgeIndex)
         End Function
         Friend Overrides Function Pts() As IEnumerable(Of Point3d)
             Return P

@@ -239,10 +239,6 @@ Namespace Teigha.Geometry
         Public Shared Function Displacement(v As Vector3d) As Matrix3d
             Return FromAxes(New Point3d(v.X, v.Y, v.Z), Vector3d.XAxis, Vector3d.YAxis, Vector3d.ZAxis)
         End Function
-        Public Shared Function Scaling(scale As Double, center As Point3d) As Matrix3d
-            Dim c As Vector3d = center - Point3d.Origin
-            Return FromAxes(Point3d.Origin + c - scale * c, scale * Vector3d.XAxis, scale * Vector3d.YAxis, scale * Vector3d.ZAxis)
-        End Function
         ''' <summary>Rotation by angle (radians, counterclockwise) about axis through center.</summary>
         Public Shared Function Rotation(angle As Double, axis As Vector3d, center As Point3d) As Matrix3d
             Dim k As Vector3d = axis.GetNormal(), c As Double = Math.Cos(angle), s As Double = Math.Sin(angle)

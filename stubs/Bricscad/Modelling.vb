@@ -106,11 +106,6 @@ Namespace Teigha.DatabaseServices
                 Return m_Sub
             End Get
         End Property
-        Public ReadOnly Property FaceCount As Integer
-            Get
-                Return Loops.Count
-            End Get
-        End Property
         ''' <summary>The prism over the closed profile's points (a circle as a polygon) along the direction.</summary>
         Public Sub CreateExtrudedSolid(profile As Entity, direction As Vector3d, sweepOptions As SweepOptions)
             Dim p As List(Of Point3d) = Outer(profile)

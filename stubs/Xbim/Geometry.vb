@@ -181,8 +181,6 @@ Namespace Xbim.Ifc2x3.GeometryResource
                                     If(LocalOrigin Is Nothing, New XbimPoint3D(), LocalOrigin.Point()))
         End Function
     End Class
-    Public Class IfcCartesianTransformationOperator2D : Inherits IfcCartesianTransformationOperator
-    End Class
     Public Class IfcCartesianTransformationOperator3D : Inherits IfcCartesianTransformationOperator
         <Attr(5)> Public Property Axis3 As IfcDirection
     End Class
