@@ -37,7 +37,7 @@ Namespace Xbim.Common
         End Function
     End Class
 
-    ''' <summary>A defined type (IfcLabel, IfcLengthMeasure ...): Raw is its underlying value, Nothing when absent.</summary>
+    ''' <summary>A defined type (IfcLabel, IfcPositiveLengthMeasure ...): Raw is its underlying value, Nothing when absent.</summary>
     Public Interface IExpressValue
         Function Raw() As Object
     End Interface

@@ -327,7 +327,7 @@ Namespace Xbim.Ifc2x3.RepresentationResource
     End Class
     Public Class IfcProductRepresentation : Inherits StepEntity
         <Attr(1)> Public Property Name As IfcLabel
-        <Attr(2)> Public Property Description As IfcText
+        <Attr(2)> Public Property Description As String
         <Attr(3)> Public Property Representations As New List(Of IfcRepresentation)
     End Class
     Public Class IfcProductDefinitionShape : Inherits IfcProductRepresentation
@@ -338,7 +338,7 @@ Namespace Xbim.Ifc2x3.PresentationOrganizationResource
     ''' <summary>AssignedItems holds representations and representation items.</summary>
     Public Class IfcPresentationLayerAssignment : Inherits StepEntity
         <Attr(1)> Public Property Name As IfcLabel
-        <Attr(2)> Public Property Description As IfcText
+        <Attr(2)> Public Property Description As String
         <Attr(3)> Public Property AssignedItems As New List(Of Object)
         <Attr(4)> Public Property Identifier As IfcIdentifier
     End Class

@@ -16,7 +16,7 @@ Namespace Xbim.Ifc2x3.Kernel
         <Attr(1)> Public Property GlobalId As IfcGloballyUniqueId
         <Attr(2)> Public Property OwnerHistory As Object
         <Attr(3)> Public Property Name As IfcLabel
-        <Attr(4)> Public Property Description As IfcText
+        <Attr(4)> Public Property Description As String
     End Class
 
     Public MustInherit Class IfcObjectDefinition : Inherits IfcRoot
@@ -85,9 +85,9 @@ End Namespace
 Namespace Xbim.Ifc2x3.PropertyResource
     Public MustInherit Class IfcProperty : Inherits StepEntity
         <Attr(1)> Public Property Name As IfcIdentifier
-        <Attr(2)> Public Property Description As IfcText
+        <Attr(2)> Public Property Description As String
     End Class
-    ''' <summary>NominalValue holds a defined type value (IfcLabel, IfcReal ...).</summary>
+    ''' <summary>NominalValue holds a defined type value (IfcLabel ...), or the raw value of a type not held here.</summary>
     Public Class IfcPropertySingleValue : Inherits IfcProperty
         <Attr(3)> Public Property NominalValue As Object
         <Attr(4)> Public Property Unit As Object
@@ -127,14 +127,14 @@ Namespace Xbim.Ifc2x3.ProductExtension
         <Attr(9)> Public Property CompositionType As IfcElementCompositionEnum
     End Class
     Public Class IfcBuilding : Inherits IfcSpatialStructureElement
-        <Attr(10)> Public Property ElevationOfRefHeight As IfcLengthMeasure
-        <Attr(11)> Public Property ElevationOfTerrain As IfcLengthMeasure
+        <Attr(10)> Public Property ElevationOfRefHeight As Double?
+        <Attr(11)> Public Property ElevationOfTerrain As Double?
         <Attr(12)> Public Property BuildingAddress As Object
     End Class
     Public Class IfcSpace : Inherits IfcSpatialStructureElement
         Implements Xbim.Ifc2x3.Interfaces.IIfcSpace
         <Attr(10)> Public Property InteriorOrExteriorSpace As IfcInternalOrExternalEnum
-        <Attr(11)> Public Property ElevationWithFlooring As IfcLengthMeasure
+        <Attr(11)> Public Property ElevationWithFlooring As Double?
     End Class
 
     Public Class IfcRelVoidsElement : Inherits IfcRoot

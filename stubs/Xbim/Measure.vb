@@ -23,26 +23,6 @@ Namespace Xbim.Ifc2x3.MeasureResource
         End Operator
     End Structure
 
-    Public Structure IfcText : Implements IExpressValue
-        Public ReadOnly Property Value As String
-        Public ReadOnly Property HasValue As Boolean
-        Public Sub New(v As String)
-            Value = v : HasValue = v IsNot Nothing
-        End Sub
-        Public Function Raw() As Object Implements IExpressValue.Raw
-            Return If(HasValue, CObj(Value), Nothing)
-        End Function
-        Public Overrides Function ToString() As String
-            Return If(HasValue, Value.ToString(), "")
-        End Function
-        Public Shared Widening Operator CType(v As IfcText) As String
-            Return v.Value
-        End Operator
-        Public Shared Widening Operator CType(v As String) As IfcText
-            Return New IfcText(v)
-        End Operator
-    End Structure
-
     Public Structure IfcIdentifier : Implements IExpressValue
         Public ReadOnly Property Value As String
         Public ReadOnly Property HasValue As Boolean
@@ -60,26 +40,6 @@ Namespace Xbim.Ifc2x3.MeasureResource
         End Operator
         Public Shared Widening Operator CType(v As String) As IfcIdentifier
             Return New IfcIdentifier(v)
-        End Operator
-    End Structure
-
-    Public Structure IfcLengthMeasure : Implements IExpressValue
-        Public ReadOnly Property Value As Double
-        Public ReadOnly Property HasValue As Boolean
-        Public Sub New(v As Double)
-            Value = v : HasValue = True
-        End Sub
-        Public Function Raw() As Object Implements IExpressValue.Raw
-            Return If(HasValue, CObj(Value), Nothing)
-        End Function
-        Public Overrides Function ToString() As String
-            Return If(HasValue, Value.ToString(), "")
-        End Function
-        Public Shared Widening Operator CType(v As IfcLengthMeasure) As Double
-            Return v.Value
-        End Operator
-        Public Shared Widening Operator CType(v As Double) As IfcLengthMeasure
-            Return New IfcLengthMeasure(v)
         End Operator
     End Structure
 
@@ -103,7 +63,6 @@ Namespace Xbim.Ifc2x3.MeasureResource
         End Operator
     End Structure
 
-
     Public Structure IfcParameterValue : Implements IExpressValue
         Public ReadOnly Property Value As Double
         Public ReadOnly Property HasValue As Boolean
@@ -123,28 +82,6 @@ Namespace Xbim.Ifc2x3.MeasureResource
             Return New IfcParameterValue(v)
         End Operator
     End Structure
-
-    Public Structure IfcReal : Implements IExpressValue
-        Public ReadOnly Property Value As Double
-        Public ReadOnly Property HasValue As Boolean
-        Public Sub New(v As Double)
-            Value = v : HasValue = True
-        End Sub
-        Public Function Raw() As Object Implements IExpressValue.Raw
-            Return If(HasValue, CObj(Value), Nothing)
-        End Function
-        Public Overrides Function ToString() As String
-            Return If(HasValue, Value.ToString(), "")
-        End Function
-        Public Shared Widening Operator CType(v As IfcReal) As Double
-            Return v.Value
-        End Operator
-        Public Shared Widening Operator CType(v As Double) As IfcReal
-            Return New IfcReal(v)
-        End Operator
-    End Structure
-
-
 
     Public Enum IfcUnitEnum
         ABSORBEDDOSEUNIT
