@@ -141,6 +141,11 @@ Public Class JobTests
         Assert.Equal(5, blocks.Count)
         Assert.Equal(4, blocks.Where(Function(b) b.OfType(Of Solid3d).Any()).Count())
         Assert.All(blocks, Sub(b) Assert.Contains(b, Function(e) TypeOf e Is Solid3d OrElse TypeOf e Is PlaneSurface))
+        ' The column, placed in a storey, and the beam stand with their solids on the layers of their types.
+        For Each layer As String In {"TORTERIO_IfcColumn", "TORTERIO_IfcBeam"}
+            Dim member As BlockReference = Ents(doc).OfType(Of BlockReference).Single(Function(b) b.Layer = layer)
+            Assert.Contains(Ents(doc, member.Name), Function(e) TypeOf e Is Solid3d AndAlso e.Layer = layer)
+        Next
         ' The mapped item's pieces, the brep too, stand at its mapping target (2,0,0) from the product at (10,10,0).
         Dim mapped = Ents(doc).OfType(Of BlockReference).Single(Function(b) Atts(doc, b)("Name") = "Moebel")
         Assert.All(Ents(doc, mapped.Name), Sub(e) Assert.True(e.GeometricExtents.MinPoint.X >= 11.5 - 0.000001))

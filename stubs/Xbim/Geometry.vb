@@ -240,6 +240,16 @@ Namespace Xbim.Ifc2x3.ProfileResource
         <Attr(7)> Public Property FlangeThickness As IfcPositiveLengthMeasure
         <Attr(8)> Public Property FilletRadius As IfcPositiveLengthMeasure
     End Class
+    Public Class IfcArbitraryProfileDefWithVoids : Inherits IfcArbitraryClosedProfileDef
+    End Class
+    Public Class IfcRectangleHollowProfileDef : Inherits IfcRectangleProfileDef
+    End Class
+    Public Class IfcRoundedRectangleProfileDef : Inherits IfcRectangleProfileDef
+    End Class
+    Public Class IfcCircleHollowProfileDef : Inherits IfcCircleProfileDef
+    End Class
+    Public Class IfcAsymmetricIShapeProfileDef : Inherits IfcIShapeProfileDef
+    End Class
 End Namespace
 
 Namespace Xbim.Ifc2x3.TopologyResource

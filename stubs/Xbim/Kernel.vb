@@ -136,6 +136,49 @@ Namespace Xbim.Ifc2x3.ProductExtension
         <Attr(10)> Public Property InteriorOrExteriorSpace As IfcInternalOrExternalEnum
         <Attr(11)> Public Property ElevationWithFlooring As Double?
     End Class
+    Public Class IfcSite : Inherits IfcSpatialStructureElement
+    End Class
+    Public Class IfcBuildingStorey : Inherits IfcSpatialStructureElement
+    End Class
+
+    Public Class IfcFurnishingElement : Inherits IfcElement
+    End Class
+    Public Class IfcElementAssembly : Inherits IfcElement
+    End Class
+    Public Class IfcTransportElement : Inherits IfcElement
+    End Class
+    Public Class IfcEquipmentElement : Inherits IfcElement
+    End Class
+    Public Class IfcElectricalElement : Inherits IfcElement
+    End Class
+    Public Class IfcVirtualElement : Inherits IfcElement
+    End Class
+    Public Class IfcProjectionElement : Inherits IfcElement
+    End Class
+    Public Class IfcDistributionElement : Inherits IfcElement
+    End Class
+    Public Class IfcDistributionControlElement : Inherits IfcDistributionElement
+    End Class
+    Public Class IfcDistributionFlowElement : Inherits IfcDistributionElement
+    End Class
+    Public Class IfcDistributionChamberElement : Inherits IfcDistributionFlowElement
+    End Class
+    Public Class IfcEnergyConversionDevice : Inherits IfcDistributionFlowElement
+    End Class
+    Public Class IfcFlowController : Inherits IfcDistributionFlowElement
+    End Class
+    Public Class IfcFlowFitting : Inherits IfcDistributionFlowElement
+    End Class
+    Public Class IfcFlowMovingDevice : Inherits IfcDistributionFlowElement
+    End Class
+    Public Class IfcFlowSegment : Inherits IfcDistributionFlowElement
+    End Class
+    Public Class IfcFlowStorageDevice : Inherits IfcDistributionFlowElement
+    End Class
+    Public Class IfcFlowTerminal : Inherits IfcDistributionFlowElement
+    End Class
+    Public Class IfcFlowTreatmentDevice : Inherits IfcDistributionFlowElement
+    End Class
 
     Public Class IfcRelVoidsElement : Inherits IfcRoot
         <Attr(5)> Public Property RelatingBuildingElement As IfcElement
@@ -170,6 +213,54 @@ Namespace Xbim.Ifc2x3.SharedBldgElements
     Public Class IfcWindow : Inherits IfcElement
         <Attr(9)> Public Property OverallHeight As IfcPositiveLengthMeasure
         <Attr(10)> Public Property OverallWidth As IfcPositiveLengthMeasure
+    End Class
+    Public Class IfcBeam : Inherits IfcElement
+    End Class
+    Public Class IfcColumn : Inherits IfcElement
+    End Class
+    Public Class IfcMember : Inherits IfcElement
+    End Class
+    Public Class IfcPlate : Inherits IfcElement
+    End Class
+    Public Class IfcCovering : Inherits IfcElement
+    End Class
+    Public Class IfcCurtainWall : Inherits IfcElement
+    End Class
+    Public Class IfcRailing : Inherits IfcElement
+    End Class
+    Public Class IfcRamp : Inherits IfcElement
+    End Class
+    Public Class IfcRampFlight : Inherits IfcElement
+    End Class
+    Public Class IfcRoof : Inherits IfcElement
+    End Class
+    Public Class IfcStair : Inherits IfcElement
+    End Class
+    Public Class IfcStairFlight : Inherits IfcElement
+    End Class
+End Namespace
+
+Namespace Xbim.Ifc2x3.StructuralElementsDomain
+    Public Class IfcFooting : Inherits IfcElement
+    End Class
+    Public Class IfcPile : Inherits IfcElement
+    End Class
+    Public Class IfcBuildingElementPart : Inherits IfcElement
+    End Class
+    Public Class IfcReinforcingBar : Inherits IfcElement
+    End Class
+    Public Class IfcReinforcingMesh : Inherits IfcElement
+    End Class
+    Public Class IfcTendon : Inherits IfcElement
+    End Class
+End Namespace
+
+Namespace Xbim.Ifc2x3.SharedComponentElements
+    Public Class IfcDiscreteAccessory : Inherits IfcElement
+    End Class
+    Public Class IfcFastener : Inherits IfcElement
+    End Class
+    Public Class IfcMechanicalFastener : Inherits IfcFastener
     End Class
 End Namespace
 
