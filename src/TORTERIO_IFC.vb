@@ -457,6 +457,7 @@ Public Class TORTERIO_IFC
             ElseIf TypeOf item Is IfcBooleanClippingResult Then
                 Dim ibc As IfcBooleanClippingResult = item
                 Dim fo As List(Of DBObject) = IfcRepresentaionItemToCad(product, ibc.FirstOperand, matrix, block, ta, doc, layerId, eraseHelpObjects)
+                AcadObjects.AddRange(fo)
             End If
         End If
         Return AcadObjects
