@@ -380,10 +380,11 @@ Public Class CadHelper
                         End If
                     End If
                     ' Region pieces from the explode are converted recursively, and their
-                    ' polylines are added to the same flat result.
+                    ' polylines are added to the same flat result. A copy is walked, because
+                    ' each converted piece is removed from the collection.
                     If numregions > 0 AndAlso exdobjs.Count > 0 Then
 
-                        For Each dbobj As DBObject In exdobjs
+                        For Each dbobj As DBObject In exdobjs.Cast(Of DBObject).ToList()
 
                             Dim inreg As Region = TryCast(dbobj, Region)
                             If Not inreg Is Nothing Then
@@ -561,6 +562,8 @@ Public Class CadHelper
                     If eraseHelpObjects Then
                         'erase all Surfaces
                         DisposeElements(ta, eraseIds)
+                        ' The erased cutters are no longer handed back.
+                        surfaces.RemoveAll(Function(x) subtractSurfaces.Contains(x))
                     End If
 
                 End If
@@ -1055,7 +1058,7 @@ Public Class CadHelper
                 If Not blk.AttributeCollection Is Nothing AndAlso blk.AttributeCollection.Count > 0 Then
                     For Each id As ObjectId In blk.AttributeCollection
 
-                        Dim attref As AttributeReference = ta.GetObject(id, OpenMode.ForWrite)
+                        Dim attref As AttributeReference = ta.GetObject(id, OpenMode.ForRead)
                         If Not propertyDict.ContainsKey(attref.Tag) Then
                             propertyDict.Add(attref.Tag, attref.TextString)
                         End If

@@ -51,10 +51,11 @@ Public Class IFCExport
     ''' </summary>
     Public Shared Function Export(ByVal doc As Document, ByRef ta As Teigha.DatabaseServices.Transaction, ByVal filename As String) As Boolean
         Dim result = False
+        Dim store As IfcStore = Nothing
         Try
 
             '' Begin transaction
-            Dim store = TORTERIO.IFCHelper.Create.IfcStore("TestStore", IfcSIUnitName.METRE)
+            store = TORTERIO.IFCHelper.Create.IfcStore("TestStore", IfcSIUnitName.METRE)
             Dim building = TORTERIO.IFCHelper.Create.IfcBuilding(store, "TestBuilding")
             Using txn = TORTERIO.IFCHelper.Transaction.Create(store, "Main")
                 Try
@@ -78,6 +79,8 @@ Public Class IFCExport
         Catch ex As Exception
             Call TORTERIOMessaging.MessageAdd("Fehler beim Erstellen der IFC-Datei!", "Export",
                                                ex, TORTERIOMessaging.MsgTypes.Err, False)
+        Finally
+            If store IsNot Nothing Then store.Dispose()
         End Try
         Return result
 
@@ -89,10 +92,11 @@ Public Class IFCExport
     ''' </summary>
     Public Shared Function Export(ByVal doc As Document, ByVal filename As String) As Boolean
         Dim result = False
+        Dim store As IfcStore = Nothing
         Try
 
             '' Begin transaction
-            Dim store = TORTERIO.IFCHelper.Create.IfcStore("TestStore", IfcSIUnitName.METRE)
+            store = TORTERIO.IFCHelper.Create.IfcStore("TestStore", IfcSIUnitName.METRE)
             Dim building = TORTERIO.IFCHelper.Create.IfcBuilding(store, "TestBuilding")
             Using txn = TORTERIO.IFCHelper.Transaction.Create(store, "Main")
                 Dim cadTrans As Teigha.DatabaseServices.Transaction = Nothing
@@ -136,6 +140,8 @@ Public Class IFCExport
         Catch ex As Exception
             Call TORTERIOMessaging.MessageAdd("Fehler beim Erstellen der IFC-Datei!", "Export",
                                                ex, TORTERIOMessaging.MsgTypes.Err, False)
+        Finally
+            If store IsNot Nothing Then store.Dispose()
         End Try
         Return result
     End Function
@@ -245,7 +251,7 @@ Public Class IFCExport
             transfor = matrix3D
         End If
         For Each elementId As ObjectId In blkTableRecord
-            Dim dbObj As DBObject = ta.GetObject(elementId, OpenMode.ForWrite)
+            Dim dbObj As DBObject = ta.GetObject(elementId, OpenMode.ForRead)
             If TypeOf (dbObj) Is Entity Then
                 ' This matches the exact runtime type name only, so subclasses of Solid3d or
                 ' BlockReference fall to Case Else and are dropped here. ReadDwg, by contrast,
@@ -303,7 +309,7 @@ Public Class IFCExport
             transfor = matrix3D
         End If
         For Each elementId As ObjectId In blkTableRecord
-            Dim dbObj As DBObject = ta.GetObject(elementId, OpenMode.ForWrite)
+            Dim dbObj As DBObject = ta.GetObject(elementId, OpenMode.ForRead)
             If TypeOf (dbObj) Is Entity Then
                 Select Case dbObj.GetType.FullName
                     Case GetType(Solid3d).FullName
@@ -379,7 +385,7 @@ Public Class IFCExport
                                     If lower Is Nothing Then
                                         lower = reg
                                     Else
-                                        If reg.GeometricExtents.MaxPoint.Z > top.GeometricExtents.MaxPoint.Z Then
+                                        If reg.GeometricExtents.MaxPoint.Z > lower.GeometricExtents.MaxPoint.Z Then
                                             lower = reg
                                         End If
                                     End If

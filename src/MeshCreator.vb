@@ -241,9 +241,11 @@ Public Class MeshCreator
             End Using
         Catch ex As System.Exception
             MsgBox(ex.ToString)
+            ' The faces built before the failure are dropped, so the result is empty and never
+            ' partial.
+            flist.ForEach(Sub(f) f.Dispose())
+            flist.Clear()
         End Try
-        ' After an exception the list still holds the faces built before the failure, so the
-        ' result can be partial or empty.
         Return flist
     End Function
 

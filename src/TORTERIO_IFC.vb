@@ -50,6 +50,7 @@ Public Class TORTERIO_IFC
     Public Shared Create3DElements As Boolean = True
 
     Public Shared Sub Import(ByVal doc As Document, ByRef ta As Transaction, ByVal filename As String, Optional ByVal eraseHelpObjects As Boolean = True, Optional ByVal createBlocks As Boolean = True, Optional ByVal drawErrorBlock As Boolean = False, Optional ByVal LayerPrefix As String = "", Optional ByVal LayerSufix As String = "", Optional ByVal create3D As Boolean = True, Optional ByVal createIfcPoints As Boolean = False, Optional pointBlkName As String = "")
+        Dim store As IfcStore = Nothing
         Try
             m_DrawErrorBlock = drawErrorBlock
             IFC_Points = New List(Of TorterioIfcPoint)
@@ -71,7 +72,7 @@ Public Class TORTERIO_IFC
             Dim lay_Blk_Id As ObjectId
 
 
-            Dim store As IfcStore = IfcStore.Open(filename)
+            store = IfcStore.Open(filename)
             Dim ifcElements As List(Of IfcProduct) = IFCHelper.GetInstances(Of IfcProduct)(store)
 
             mod_att = TORTERIOAcTools.getModelSpace(ta, doc.Database)
@@ -157,7 +158,10 @@ Public Class TORTERIO_IFC
                                 ' matrix their geometry cannot be placed.
                                 If (store_TG(product) Is Nothing) Then
                                     store_TG.AddProduct(product)
-                                    If (store_TG(product) Is Nothing) Then Continue For
+                                    If (store_TG(product) Is Nothing) Then
+                                        current += 1
+                                        Continue For
+                                    End If
                                 End If
                                 ' All geometry of this product is transformed by this matrix, so
                                 ' the block definition holds world coordinates and its reference
@@ -232,7 +236,7 @@ Public Class TORTERIO_IFC
                                     For Each decomp As IfcRelDecomposes In product.Decomposes
                                         If TypeOf decomp.RelatingObject Is IIfcProduct Then
                                             If torterioObjects.ContainsKey(decomp.RelatingObject.EntityLabel) Then
-                                                torterioObjects(decomp.RelatingObject.EntityLabel).AcadElements.AddRange(productAcEntities)
+                                                torterioObjects(decomp.RelatingObject.EntityLabel).AcadElements.AddRange(validAcEntities)
                                             Else
                                                 Dim torterioProduct As New TorterioIfcBase(decomp.RelatingObject, validAcEntities)
                                                 torterioObjects.Add(decomp.RelatingObject.EntityLabel, torterioProduct)
@@ -288,6 +292,7 @@ Public Class TORTERIO_IFC
         Finally
             ' Runs on success and failure alike.
             CadHelper.DisposeElements(ta)
+            If store IsNot Nothing Then store.Dispose()
         End Try
 
     End Sub
@@ -657,7 +662,7 @@ Public Class TORTERIO_IFC
 
         ElseIf TypeOf areaSolid.SweptArea Is IfcIShapeProfileDef Then
             Dim iprofile As IfcIShapeProfileDef = areaSolid.SweptArea
-            Dim FilletRadius As Double = iprofile.FilletRadius.Value
+            Dim FilletRadius As Double = iprofile.FilletRadius.GetValueOrDefault()
             Dim FlangeThickness As Double = iprofile.FlangeThickness
             Dim OverallDepth As Double = iprofile.OverallDepth
             Dim OverallWidth As Double = iprofile.OverallWidth
@@ -769,13 +774,13 @@ Public Class TORTERIO_IFC
                             circ.EndAngle = IFCMath.DegreeToRad(CType(trimmedcurve.Trim2(0), IfcParameterValue).Value)
                         End If
                         ' Only the exact reference directions X = -1 and Y = -1 shift the angles,
-                        ' by 180° and -90° respectively; any other direction leaves them
-                        ' unchanged.
-                        If (CType(CType(ifccirc, IfcConic).Position, IfcAxis2Placement2D).RefDirection.X = -1) Then
+                        ' by 180° and -90° respectively; any other direction, or none, leaves
+                        ' them unchanged.
+                        If (CType(CType(ifccirc, IfcConic).Position, IfcAxis2Placement2D).RefDirection?.X = -1) Then
                             circ.StartAngle = circ.StartAngle + IFCMath.DegreeToRad(180)
                             circ.EndAngle = circ.EndAngle + IFCMath.DegreeToRad(180)
                         End If
-                        If (CType(CType(ifccirc, IfcConic).Position, IfcAxis2Placement2D).RefDirection.Y = -1) Then
+                        If (CType(CType(ifccirc, IfcConic).Position, IfcAxis2Placement2D).RefDirection?.Y = -1) Then
                             circ.StartAngle = circ.StartAngle + IFCMath.DegreeToRad(-90)
                             circ.EndAngle = circ.EndAngle + IFCMath.DegreeToRad(-90)
                         End If
@@ -791,12 +796,12 @@ Public Class TORTERIO_IFC
 
                         Dim nextPoint As Point2d = tmp
                         Dim fallundnr As Integer = -2
-                        ' nextPoint Nothing means there is no vertex yet. There are three cases.
+                        ' Without a vertex yet, both ends are appended. Otherwise there are three cases.
                         ' If the arc starts at the last vertex, its end is appended. If the arc
                         ' ends at the last vertex, its start is appended and the bulge sign is
                         ' flipped, because the arc is traversed backwards. If neither, both are
                         ' appended.
-                        If nextPoint <> Nothing Then
+                        If nextPoints.Count <> 0 Then
                             If CmpPoint(ap1, nextPoint) Then
                                 If Not CmpPoint(ap2, nextPoint) Then
                                     nextPoints.Add(ap2)
@@ -1291,7 +1296,12 @@ Public Class TORTERIO_IFC
                                             v = TryCast(ta.GetObject(v.ObjectId, OpenMode.ForWrite), Solid3d)
 
                                             If Not itm Is Nothing AndAlso Not v Is Nothing Then
-                                                itm.BooleanOperation(BooleanOperationType.BoolSubtract, v)
+                                                ' A copy of the opening is subtracted, because the
+                                                ' subtraction consumes its tool and the opening
+                                                ' must still cut the element's other solids.
+                                                Dim cutter As Solid3d = v.Clone()
+                                                itm.BooleanOperation(BooleanOperationType.BoolSubtract, cutter)
+                                                cutter.Dispose()
 
                                             End If
                                         Catch ex As Exception

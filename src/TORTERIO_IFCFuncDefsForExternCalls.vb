@@ -54,8 +54,9 @@ Public Class TORTERIO_IFCFuncDefsForExternCalls
                             ' matched by several overlapping polygons.
                             If mPoly.isInside2D(curBlock.Position, 0.0) Then
 
-                                Dim elevMin As Double = 0.0
-                                Dim elevMax As Double = 0.0
+                                ' A height the label does not carry keeps its default.
+                                Dim elevMin As Double = elevMinDefault
+                                Dim elevMax As Double = elevMaxDefault
 
                                 'Get Attributes
                                 Dim Attributes As Dictionary(Of String, String) = getAttributesFromBlRef(TrAct, curBlock, elevMin, elevMax, ElevationMultiplier)
@@ -286,8 +287,9 @@ Public Class TORTERIO_IFCFuncDefsForExternCalls
         Const Window_ElevationMultiplier As Double = 0.01
 
         ''' <summary>
-        ''' Returns False only when the file name is empty or the file already exists. Elements that
-        ''' fail to be added are skipped one by one, so the rest of the model is still written.
+        ''' Returns False when the file name is empty, the file already exists, or reading the drawing
+        ''' or writing the file fails. Elements that fail to be added are skipped one by one, so the
+        ''' rest of the model is still written.
         ''' </summary>
         Public Shared Function exportGeomToIFC(FileName As String, ByRef AcadDoc As Bricscad.ApplicationServices.Document) As Boolean
             Dim blnOk As Boolean = True
@@ -418,7 +420,8 @@ Public Class TORTERIO_IFCFuncDefsForExternCalls
                     ObjIFCStore.Save(CleanFileName, True)
 
                 Catch ex As Exception
-
+                    TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("IFC file could not be written '" & CleanFileName & "'", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                    blnOk = False
                 Finally
                     If TrAct IsNot Nothing Then
                         TrAct.Dispose()

@@ -85,7 +85,7 @@ Public Class TORTERIO_Main
 		Catch ex As System.Exception
 			If MsgBox("Es ist ein Fehler beim Importieren aufgetreten!" & vbNewLine &
 					  "Möchten Sie den Fortschritt speichern?" & vbNewLine &
-					  vbNewLine & ex.ToString(), vbYesNo + vbCritical + vbQuestion) = vbYes Then
+					  vbNewLine & ex.ToString(), vbYesNo + vbCritical) = vbYes Then
 			End If
 		Finally
 			' Runs on success and on failure, so a transaction is never left open on the document.
@@ -123,7 +123,7 @@ Public Class TORTERIO_Main
 
 		Catch ex As System.Exception
 			MsgBox("Es ist ein Fehler beim Exportieren aufgetreten!" & vbNewLine &
-						  vbNewLine & ex.ToString(), vbYesNo + vbCritical + vbQuestion)
+						  vbNewLine & ex.ToString(), vbYesNo + vbCritical)
 		Finally
 			If lo_Transaction IsNot Nothing Then
 				lo_Transaction.Dispose()
@@ -139,8 +139,9 @@ Public Class TORTERIO_Main
 
 	Private Function GetIFCFile() As String
 		GetIFCFile = ""
+		Dim Openfile As System.Windows.Forms.OpenFileDialog = Nothing
 		Try
-			Dim Openfile As New System.Windows.Forms.OpenFileDialog
+			Openfile = New System.Windows.Forms.OpenFileDialog
 			Openfile.Filter = "IFC files (*.ifc)|*.ifc"
 			Openfile.FileName = My.Settings.IFCFile
 			Openfile.InitialDirectory = My.Settings.IFCFile
@@ -155,6 +156,8 @@ Public Class TORTERIO_Main
 			End If
 		Catch ex As System.Exception
 
+		Finally
+			If Openfile IsNot Nothing Then Openfile.Dispose()
 		End Try
 
 		Return GetIFCFile

@@ -151,7 +151,7 @@ Public Class JobTests
         Assert.All(Ents(doc, mapped.Name), Sub(e) Assert.True(e.GeometricExtents.MinPoint.X >= 11.5 - 0.000001))
     End Sub
 
-    ''' <summary>2D outlines straight into model space with survey point blocks; error markers for what fails.</summary>
+    ''' <summary>2D outlines straight into model space with survey point blocks; error markers for what fails; arcs joined in 2D.</summary>
     <Fact>
     Public Sub Job03_ImportOptions()
         Dim doc As Document = NewDrawing()
@@ -179,9 +179,18 @@ Public Class JobTests
             t2.Commit()
         End Using
         Assert.Contains(Ents(doc).OfType(Of BlockReference), Function(b) b.Name = "TORTERIO_IFC_Error" AndAlso Atts(doc, b)("GUID") = "4aB1cD2eF3gH4iJ5kL6mN7")
+
+        ' The 2D outline of the slab: the arc that starts at its corner at the origin adds no second corner there.
+        doc = NewDrawing()
+        Using ta As Transaction = doc.TransactionManager.StartTransaction()
+            Dim t2 As Transaction = ta
+            TORTERIO_IFC.Import(doc, t2, DataFile("shapes.ifc"), True, False, False, "", "", False)
+            t2.Commit()
+        End Using
+        Assert.Equal(5, Ents(doc).OfType(Of Polyline).Single(Function(p) p.NumberOfVertices > 2).NumberOfVertices)
     End Sub
 
-    ''' <summary>Command and Export(doc, file) write the blocks by IFCType and loose solids as proxies, with property set and breps.</summary>
+    ''' <summary>Command and Export(doc, file) write the blocks by IFCType and loose solids as proxies, with property set and breps, from a locked layer too.</summary>
     <Fact>
     Public Sub Job04_Export()
         LoadPlugIn()
@@ -191,6 +200,8 @@ Public Class JobTests
             Insert(ta, doc, ms, "WAND", New Point3d(10, 0, 0), "IfcWall", Box(0, 0))
             Insert(ta, doc, ms, "TUER", Point3d.Origin, "IfcDoor", Box(5, 0))
             Add(ta, ms, Box(20, 0))
+            ' Layer 0, that of all these entities and attributes, is locked: the export only reads them.
+            CType(ta.GetObject(doc.Database.LayerZero, OpenMode.ForWrite), LayerTableRecord).IsLocked = True
             ta.Commit()
         End Using
         Dim dir As String = TempDir(), cwd As String = Environment.CurrentDirectory
@@ -215,7 +226,7 @@ Public Class JobTests
         Next
     End Sub
 
-    ''' <summary>One representation for the block's own solids, one per nested reference, each at its place.</summary>
+    ''' <summary>One representation for the block's own solids, one per nested reference, each at its place; read from a locked layer.</summary>
     <Fact>
     Public Sub Job05_SeveralRepresentations()
         Dim doc As Document = NewDrawing()
@@ -227,6 +238,7 @@ Public Class JobTests
             Dim owner As BlockTableRecord = CType(ta.GetObject(outer.BlockTableRecord, OpenMode.ForWrite), BlockTableRecord)
             Insert(ta, doc, owner, "INNEN1", New Point3d(10, 0, 0), Nothing, Box(0, 0))
             Insert(ta, doc, owner, "INNEN2", Point3d.Origin, Nothing, Box(0, 5), Box(0, 7))
+            CType(ta.GetObject(doc.Database.LayerZero, OpenMode.ForWrite), LayerTableRecord).IsLocked = True
             Dim t2 As Transaction = ta
             Dim reps = IFCExport.BlkToIfcShapeRepresentation_Mit_Mehreren_Representations(t2, outer, store, building, ms)
             Assert.Equal(3, reps.Count)

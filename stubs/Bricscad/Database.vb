@@ -254,13 +254,17 @@ Namespace Teigha.DatabaseServices
         Friend Sub New(tm As TransactionManager)
             Me.tm = tm
         End Sub
-        ''' <summary>The object of the id, reopened; throws for a null or erased id.</summary>
+        ''' <summary>The object of the id, reopened; throws for a null or erased id, and for writing an entity on a locked layer.</summary>
         Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
             Return GetObject(id, mode, False)
         End Function
         Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
             If id.IsNull Then Throw New InvalidOperationException("eNullObjectId")
             If id.IsErased AndAlso Not openErased Then Throw New InvalidOperationException("eWasErased: " & id.ToString)
+            Dim ent As Entity = TryCast(id.O, Entity)
+            If mode = OpenMode.ForWrite AndAlso ent IsNot Nothing AndAlso Not ent.LayerId.IsNull AndAlso CType(ent.LayerId.O, LayerTableRecord).IsLocked Then
+                Throw New InvalidOperationException("eOnLockedLayer: " & id.ToString)
+            End If
             id.O.Disposed = False
             Return id.O
         End Function

@@ -238,7 +238,7 @@ Namespace Xbim.Ifc2x3.ProfileResource
         <Attr(5)> Public Property OverallDepth As IfcPositiveLengthMeasure
         <Attr(6)> Public Property WebThickness As IfcPositiveLengthMeasure
         <Attr(7)> Public Property FlangeThickness As IfcPositiveLengthMeasure
-        <Attr(8)> Public Property FilletRadius As IfcPositiveLengthMeasure
+        <Attr(8)> Public Property FilletRadius As IfcPositiveLengthMeasure?
     End Class
     Public Class IfcArbitraryProfileDefWithVoids : Inherits IfcArbitraryClosedProfileDef
     End Class

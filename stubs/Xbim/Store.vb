@@ -19,6 +19,7 @@ End Namespace
 Namespace Xbim.Ifc
     ''' <summary>An IFC2X3 model: its entities, transactions, STEP and ifcXML files.</summary>
     Public Class IfcStore
+        Implements IDisposable
         Public ReadOnly Property Instances As EntityCollection
         Public Sub New()
             Instances = New EntityCollection(Me)
@@ -32,6 +33,10 @@ Namespace Xbim.Ifc
         End Function
         Public Sub SaveAs(path As String, Optional storageType As Xbim.IO.IfcStorageType = Xbim.IO.IfcStorageType.Ifc)
             If storageType = Xbim.IO.IfcStorageType.IfcXml Then StepWriter.WriteXml(Me, path) Else StepWriter.WriteStep(Me, path)
+        End Sub
+        ''' <summary>Closes the model: its entities are released.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Instances.Items.Clear()
         End Sub
     End Class
 
