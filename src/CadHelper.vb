@@ -20,7 +20,7 @@ Imports TORTERIO.GeomKernel.TORTERIOPoint
 Public Class CadHelper
     Public Const ExtrusionLineLayerName As String = "TORTERIO_IFC_Line_EXV"
 
-    Public Shared ReadOnly Property SubtracttColor As Color
+    Public Shared ReadOnly Property SubtractColor As Color
         Get
             Return Color.FromColor(System.Drawing.Color.LightPink)
         End Get
@@ -36,7 +36,7 @@ Public Class CadHelper
     ''' When True, every DisposeElement call flushes the whole queue at once, not just the element
     ''' passed in.
     ''' </summary>
-    Public Shared Property EraeseElementsImmediately As Boolean = False
+    Public Shared Property EraseElementsImmediately As Boolean = False
     Public Shared Property AddDebugElements As Boolean = False
 
 #Region "Helper"
@@ -180,7 +180,7 @@ Public Class CadHelper
         Dim z As New XbimVector3D(0, 0, 1)
 
         Dim r As XbimVector3D = matrix.Transform(x)
-        Dim sterD As XbimVector3D = matrix.Transform(y)
+        Dim s As XbimVector3D = matrix.Transform(y)
         Dim t As XbimVector3D = matrix.Transform(z)
 
         Dim p As New XbimPoint3D(0, 0, 0)
@@ -188,7 +188,7 @@ Public Class CadHelper
         Dim o As Point3d = IFCPointToAcadPoint3d(tempPoint)
 
         Dim RAcad As Vector3d = IFCVectorToAcadVector3d(r)
-        Dim SAcad As Vector3d = IFCVectorToAcadVector3d(sterD)
+        Dim SAcad As Vector3d = IFCVectorToAcadVector3d(s)
         Dim TAcad As Vector3d = IFCVectorToAcadVector3d(t)
 
         Dim mtx3d As Matrix3d = Matrix3d.AlignCoordinateSystem(Point3d.Origin, Vector3d.XAxis, Vector3d.YAxis, Vector3d.ZAxis, o, RAcad, SAcad, TAcad)
@@ -528,10 +528,10 @@ Public Class CadHelper
             'If there are Surfaces who should be substracted from other surfaces
             If surfaces?.Count > 0 Then
 
-                ' Surfaces in SubtracttColor act as cutters and are subtracted from every other
+                ' Surfaces in SubtractColor act as cutters and are subtracted from every other
                 ' surface. They get that colour because PolyToSurface copies it from the source
                 ' curve.
-                Dim subtractSurfaces As List(Of Surface) = surfaces.Where(Function(x) x.Color = SubtracttColor).ToList
+                Dim subtractSurfaces As List(Of Surface) = surfaces.Where(Function(x) x.Color = SubtractColor).ToList
                 Dim eraseIds As New List(Of ObjectId)
 
                 If subtractSurfaces?.Count > 0 Then
@@ -542,7 +542,7 @@ Public Class CadHelper
                         For i = surfaces.Count - 1 To 0 Step -1
                             Dim mainSurface As Surface = surfaces(i)
 
-                            If (Not mainSurface Is Nothing) AndAlso (Not mainSurface.Color = SubtracttColor) Then
+                            If (Not mainSurface Is Nothing) AndAlso (Not mainSurface.Color = SubtractColor) Then
                                 Dim newobj As Surface = mainSurface.BooleanSubtract(subsfc)
 
                                 ' Only when a surface comes back is the original replaced in the
@@ -618,12 +618,12 @@ Public Class CadHelper
     End Function
 
     ''' <summary>
-    ''' Joins the product's surfaces in objects (cutters in SubtracttColor left out) into one solid in
+    ''' Joins the product's surfaces in objects (cutters in SubtractColor left out) into one solid in
     ''' block, which takes their place in objects. Without surfaces nothing happens; when no solid
     ''' can be made, an error block is set and the surfaces stay.
     ''' </summary>
     Public Shared Sub SurfacesToSolids(ByRef objects As List(Of DBObject), ByVal block As BlockTableRecord, ByVal errorModsp As BlockTableRecord, ByVal ta As Transaction, ByVal product As Xbim.Ifc2x3.Kernel.IfcProduct, Optional eraseHelpObjects As Boolean = True)
-        Dim surfaces As List(Of Surface) = GetAllInstances(Of Surface)(objects).Where(Function(s) Not s.IsDisposed AndAlso Not s.IsErased AndAlso s.Color <> SubtracttColor).ToList
+        Dim surfaces As List(Of Surface) = GetAllInstances(Of Surface)(objects).Where(Function(s) Not s.IsDisposed AndAlso Not s.IsErased AndAlso s.Color <> SubtractColor).ToList
         If surfaces.Count = 0 Then Exit Sub
 
         Dim solid As New Solid3d
@@ -677,9 +677,9 @@ Public Class CadHelper
                 ta.AddNewlyCreatedDBObject(curveHelp2, True)
 
                 Dim debugLine As New Line(Point3d.Origin, New Point3d(extrusionVector.X, extrusionVector.Y, extrusionVector.Z))
-                Dim libl As ObjectId = TORTERIOAcTools.createLayer(ta, modsp.Database, ExtrusionLineLayerName, 10, -1, 0, "", True, True, 0)
-                CType(ta.GetObject(libl, OpenMode.ForWrite), LayerTableRecord).IsFrozen = True
-                debugLine.LayerId = libl
+                Dim lineLayerId As ObjectId = TORTERIOAcTools.createLayer(ta, modsp.Database, ExtrusionLineLayerName, 10, -1, 0, "", True, True, 0)
+                CType(ta.GetObject(lineLayerId, OpenMode.ForWrite), LayerTableRecord).IsFrozen = True
+                debugLine.LayerId = lineLayerId
 
                 modsp.AppendEntity(debugLine)
                 ta.AddNewlyCreatedDBObject(debugLine, True)
@@ -918,10 +918,10 @@ Public Class CadHelper
 
     ''' <summary>
     ''' Database-resident entities are only queued; entities outside a database are disposed at
-    ''' once. A global EraeseElementsImmediately flush takes precedence over the per-call
-    ''' eraeseImmediately flag.
+    ''' once. A global EraseElementsImmediately flush takes precedence over the per-call
+    ''' eraseImmediately flag.
     ''' </summary>
-    Public Shared Sub DisposeElement(ByRef element As Entity, ta As Transaction, Optional setNothing As Boolean = False, Optional eraeseImmediately As Boolean = False)
+    Public Shared Sub DisposeElement(ByRef element As Entity, ta As Transaction, Optional setNothing As Boolean = False, Optional eraseImmediately As Boolean = False)
 
 
         If EraseElements Is Nothing Then EraseElements = New List(Of ObjectId)
@@ -933,9 +933,9 @@ Public Class CadHelper
             End If
         End If
 
-        If EraeseElementsImmediately Then
+        If EraseElementsImmediately Then
             DisposeElements(ta)
-        ElseIf eraeseImmediately Then
+        ElseIf eraseImmediately Then
             If Not element Is Nothing Then
 
                 DisposeElements(ta, {element.ObjectId}.ToList)
@@ -996,7 +996,7 @@ Public Class CadHelper
     ''' Hyperlink_0, Hyperlink_1 and so on. Numbers go through ToString, so their decimal separator
     ''' follows the current culture.
     ''' </summary>
-    Public Shared Function DefaultBlkPropertiesToIfc(ByRef ta As Teigha.DatabaseServices.Transaction, ByVal blk As Teigha.DatabaseServices.BlockReference, ByVal ifcProduct As Xbim.Ifc2x3.Kernel.IfcProduct, ByVal ifcStroe As Xbim.Ifc.IfcStore, Optional propertySetName As String = "TORTERIO") As Boolean
+    Public Shared Function DefaultBlkPropertiesToIfc(ByRef ta As Teigha.DatabaseServices.Transaction, ByVal blk As Teigha.DatabaseServices.BlockReference, ByVal ifcProduct As Xbim.Ifc2x3.Kernel.IfcProduct, ByVal ifcStore As Xbim.Ifc.IfcStore, Optional propertySetName As String = "TORTERIO") As Boolean
         Dim ok As Boolean = False
 
         If Not blk Is Nothing AndAlso Not ifcProduct Is Nothing Then
@@ -1005,7 +1005,7 @@ Public Class CadHelper
 
 
             'Create a Property Set for attributs
-            Dim pSet As Xbim.Ifc2x3.Interfaces.IIfcPropertySet = TORTERIO.IFCHelper.Create.CreateAndAddPropertySet(ifcStroe, ifcProduct, propertySetName)
+            Dim pSet As Xbim.Ifc2x3.Interfaces.IIfcPropertySet = TORTERIO.IFCHelper.Create.CreateAndAddPropertySet(ifcStore, ifcProduct, propertySetName)
 
             propertyDict.Add("Farbe", blk.Color.ToString)
             propertyDict.Add("Layer", blk.Layer)
@@ -1036,7 +1036,7 @@ Public Class CadHelper
 
 
             'add the propertySet with the propertyDict to the IfcProduct
-            TORTERIO.IFCHelper.Create.AddProductProperties(ifcStroe, ifcProduct, pSet, propertyDict)
+            TORTERIO.IFCHelper.Create.AddProductProperties(ifcStore, ifcProduct, pSet, propertyDict)
 
             ok = True
         End If
@@ -1047,12 +1047,12 @@ Public Class CadHelper
     ''' Returns False without creating a property set when the block has no attributes. When tags
     ''' repeat, the first value wins.
     ''' </summary>
-    Public Shared Function BlockPropertiesToIfc(ByRef ta As Teigha.DatabaseServices.Transaction, ByVal blk As Teigha.DatabaseServices.BlockReference, ByVal ifcProduct As Xbim.Ifc2x3.Kernel.IfcProduct, ByVal ifcStroe As Xbim.Ifc.IfcStore, Optional propertySetName As String = "TORTERIO") As Boolean
+    Public Shared Function BlockPropertiesToIfc(ByRef ta As Teigha.DatabaseServices.Transaction, ByVal blk As Teigha.DatabaseServices.BlockReference, ByVal ifcProduct As Xbim.Ifc2x3.Kernel.IfcProduct, ByVal ifcStore As Xbim.Ifc.IfcStore, Optional propertySetName As String = "TORTERIO") As Boolean
         Dim ok As Boolean = False
 
         If Not blk Is Nothing AndAlso Not ifcProduct Is Nothing Then
             If Not blk.AttributeCollection Is Nothing AndAlso blk.AttributeCollection.Count > 0 Then
-                Dim pSet As Xbim.Ifc2x3.Interfaces.IIfcPropertySet = TORTERIO.IFCHelper.Create.CreateAndAddPropertySet(ifcStroe, ifcProduct, propertySetName)
+                Dim pSet As Xbim.Ifc2x3.Interfaces.IIfcPropertySet = TORTERIO.IFCHelper.Create.CreateAndAddPropertySet(ifcStore, ifcProduct, propertySetName)
                 Dim propertyDict As New Dictionary(Of String, String)
 
                 If Not blk.AttributeCollection Is Nothing AndAlso blk.AttributeCollection.Count > 0 Then
@@ -1065,7 +1065,7 @@ Public Class CadHelper
                     Next
                 End If
                 'add the propertySet with the propertyDict to the IfcProduct
-                TORTERIO.IFCHelper.Create.AddProductProperties(ifcStroe, ifcProduct, pSet, propertyDict)
+                TORTERIO.IFCHelper.Create.AddProductProperties(ifcStore, ifcProduct, pSet, propertyDict)
 
                 ok = True
             End If
@@ -1142,7 +1142,7 @@ Public Class CadHelper
                     Next
                 End If
 
-                'Add Vertexes in a IfcPloyLoop
+                'Add Vertexes in a IfcPolyLoop
                 ifcBrep = CadFacesToIfcBrep(meshFaces, ifcStore)
 
                 If deleteMeshFaces Then
@@ -1175,15 +1175,15 @@ Public Class CadHelper
 
             ifcBrep = TORTERIO.IFCHelper.Create.IfcFacetedBrep(ifcStore, Nothing)
             For Each cadFace As Face In cadFaces
-                Dim ifcPloyLoop As Xbim.Ifc2x3.TopologyResource.IfcPolyLoop = TORTERIO.IFCHelper.Create.IfcPolyLoop(ifcStore, Nothing)
-                Dim ifcBound As Xbim.Ifc2x3.TopologyResource.IfcFaceBound = TORTERIO.IFCHelper.Create.IfcFaceOuterBound(ifcStore, ifcPloyLoop)
+                Dim ifcPolyLoop As Xbim.Ifc2x3.TopologyResource.IfcPolyLoop = TORTERIO.IFCHelper.Create.IfcPolyLoop(ifcStore, Nothing)
+                Dim ifcBound As Xbim.Ifc2x3.TopologyResource.IfcFaceBound = TORTERIO.IFCHelper.Create.IfcFaceOuterBound(ifcStore, ifcPolyLoop)
                 Dim ifcFace As Xbim.Ifc2x3.TopologyResource.IfcFace = TORTERIO.IFCHelper.Create.IfcFace(ifcStore, ifcBound)
                 Dim helpPoints As New List(Of Point3d)
                 For i As Int16 = 0 To 3
-                    'Add Vertexes in a IfcPloyLoop
+                    'Add Vertexes in a IfcPolyLoop
                     Dim cadPoint As Teigha.Geometry.Point3d = cadFace.GetVertexAt(i)
                     If Not helpPoints.Contains(cadPoint) Then
-                        ifcPloyLoop.Polygon.Add(CadPoint3dToIfcCartesianPoint(ifcStore, cadPoint))
+                        ifcPolyLoop.Polygon.Add(CadPoint3dToIfcCartesianPoint(ifcStore, cadPoint))
                         helpPoints.Add(cadPoint)
                     End If
                 Next

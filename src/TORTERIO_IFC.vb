@@ -33,7 +33,7 @@ Public Class TORTERIO_IFC
     ''' run, and the conversion functions read them.
     ''' </summary>
     Public Shared IFC_Points As List(Of TorterioIfcPoint)
-    Private Const m_ErrorBlocName As String = "TORTERIO_IFC_Error"
+    Private Const m_ErrorBlockName As String = "TORTERIO_IFC_Error"
     Private Shared m_ErrorBlockDef As BlockTableRecord = Nothing
     Public Shared m_DrawErrorBlock As Boolean = False
 
@@ -49,7 +49,7 @@ Public Class TORTERIO_IFC
     ''' </summary>
     Public Shared Create3DElements As Boolean = True
 
-    Public Shared Sub Import(ByVal doc As Document, ByRef ta As Transaction, ByVal filename As String, Optional ByVal eraseHelpObjects As Boolean = True, Optional ByVal createBlocks As Boolean = True, Optional ByVal drawErrorBlock As Boolean = False, Optional ByVal LayerPrefix As String = "", Optional ByVal LayerSufix As String = "", Optional ByVal create3D As Boolean = True, Optional ByVal createIfcPoints As Boolean = False, Optional pointBlkName As String = "")
+    Public Shared Sub Import(ByVal doc As Document, ByRef ta As Transaction, ByVal filename As String, Optional ByVal eraseHelpObjects As Boolean = True, Optional ByVal createBlocks As Boolean = True, Optional ByVal drawErrorBlock As Boolean = False, Optional ByVal LayerPrefix As String = "", Optional ByVal LayerSuffix As String = "", Optional ByVal create3D As Boolean = True, Optional ByVal createIfcPoints As Boolean = False, Optional pointBlkName As String = "")
         Dim store As IfcStore = Nothing
         Try
             m_DrawErrorBlock = drawErrorBlock
@@ -96,7 +96,7 @@ Public Class TORTERIO_IFC
                 ' The Xbim transaction is opened because conversion writes to model entities, for
                 ' example the placement Z set to 0 in IfcAreaSolidToCad when 2D output is chosen.
                 ' It is rolled back after the loop, so no such change is kept in the store.
-                Dim ifcTraSTemp As ITransaction = IFCHelper.Transaction.Create(store, "DefaultTransaction")
+                Dim ifcTransaction As ITransaction = IFCHelper.Transaction.Create(store, "DefaultTransaction")
                 Dim current As Integer = 1
                 For Each product As IfcProduct In ifcElements
                     Try
@@ -197,9 +197,9 @@ Public Class TORTERIO_IFC
                                 ' block.
                                 For Each irsc As IfcRepresentation In product.Representation.Representations
 
-                                    Dim dbObjColected = IfcRepresentaionToCad(product, irsc, worldcoord, productBlk, ta, doc, acadObjLayerId, eraseHelpObjects)
-                                    If Not dbObjColected Is Nothing AndAlso dbObjColected.Count > 0 Then
-                                        productAcEntities.AddRange(dbObjColected)
+                                    Dim dbObjCollected = IfcRepresentationToCad(product, irsc, worldcoord, productBlk, ta, doc, acadObjLayerId, eraseHelpObjects)
+                                    If Not dbObjCollected Is Nothing AndAlso dbObjCollected.Count > 0 Then
+                                        productAcEntities.AddRange(dbObjCollected)
                                     End If
                                 Next
 
@@ -264,7 +264,7 @@ Public Class TORTERIO_IFC
                 Next
                 ' Rolling back discards every change made to the IFC model during conversion. The
                 ' drawing entities are unaffected because they live in the CAD transaction.
-                IFCHelper.Transaction.RollBack(ifcTraSTemp)
+                IFCHelper.Transaction.RollBack(ifcTransaction)
                 TORTERIOAcConn.AcSendMessage(vbCr & "IFC-Element: " & ifcElements.Count & " Importiert", True, True, False)
                 ' Openings are cut only in 3D mode, because the subtraction works on Solid3d
                 ' entities.
@@ -301,13 +301,13 @@ Public Class TORTERIO_IFC
     ''' at 10 and rises by 5 per type, so the third type gets 20. Parts stored under their parent's
     ''' label follow the parent's type.
     ''' </summary>
-    Private Shared Sub CreateTestLayer(ByVal doc As Document, ByRef ta As Transaction, ByVal ifcElements As Dictionary(Of Type, Dictionary(Of Integer, IfcProduct)), ByVal torterioElements As Dictionary(Of Integer, TorterioIfcBase), Optional ByVal prefix As String = "", Optional ByVal sufix As String = "")
+    Private Shared Sub CreateTestLayer(ByVal doc As Document, ByRef ta As Transaction, ByVal ifcElements As Dictionary(Of Type, Dictionary(Of Integer, IfcProduct)), ByVal torterioElements As Dictionary(Of Integer, TorterioIfcBase), Optional ByVal prefix As String = "", Optional ByVal suffix As String = "")
         Dim colorIndex As Short = 10
 
         If Not ifcElements Is Nothing AndAlso Not ifcElements Is Nothing Then
             For Each typeGroup As KeyValuePair(Of Type, Dictionary(Of Integer, IfcProduct)) In ifcElements
                 Try
-                    Dim layername = prefix & typeGroup.Key.Name & sufix
+                    Dim layername = prefix & typeGroup.Key.Name & suffix
                     Dim testLayer As ObjectId = TORTERIOAcTools.createLayer(ta, doc.Database, layername, colorIndex)
                     ' Opening bodies are kept but hidden by freezing their layer.
                     If typeGroup.Key.Name = GetType(IfcOpeningElement).Name Then
@@ -318,9 +318,9 @@ Public Class TORTERIO_IFC
 
                         For Each itm As Integer In typeGroup.Value.Keys
                             If torterioElements.ContainsKey(itm) Then
-                                Dim elemen As TorterioIfcBase = torterioElements(itm)
-                                If Not elemen.AcadElements Is Nothing Then
-                                    For Each acadObj As DBObject In elemen.AcadElements
+                                Dim element As TorterioIfcBase = torterioElements(itm)
+                                If Not element.AcadElements Is Nothing Then
+                                    For Each acadObj As DBObject In element.AcadElements
                                         ' A failure on one entity is ignored, so the rest of the
                                         ' type is still moved.
                                         Try
@@ -356,12 +356,12 @@ Public Class TORTERIO_IFC
     ''' Puts each product's block reference on a layer named after its IFC type, all in colour 7.
     ''' With the same prefix and suffix, these names match the layers made in CreateTestLayer.
     ''' </summary>
-    Private Shared Sub BlkToLayer(ByVal doc As Document, ByRef ta As Transaction, ByVal blks As Dictionary(Of Type, List(Of BlockReference)), Optional ByVal prefix As String = "", Optional ByVal sufix As String = "")
+    Private Shared Sub BlkToLayer(ByVal doc As Document, ByRef ta As Transaction, ByVal blks As Dictionary(Of Type, List(Of BlockReference)), Optional ByVal prefix As String = "", Optional ByVal suffix As String = "")
         Const colorIndex As Short = 7
         If Not blks Is Nothing AndAlso Not blks Is Nothing Then
             For Each typeGroup As KeyValuePair(Of Type, List(Of BlockReference)) In blks
                 Try
-                    Dim layername = prefix & typeGroup.Key.Name & sufix
+                    Dim layername = prefix & typeGroup.Key.Name & suffix
                     Dim layer As ObjectId = TORTERIOAcTools.createLayer(ta, doc.Database, layername, colorIndex)
 
                     If Not typeGroup.Value Is Nothing Then
@@ -390,16 +390,16 @@ Public Class TORTERIO_IFC
     ''' Converts every item of one representation. Returns an empty list when the representation is
     ''' Nothing.
     ''' </summary>
-    Public Shared Function IfcRepresentaionToCad(ByVal product As IfcProduct, ByVal representationItem As IfcRepresentation, ByVal matrix As XbimMatrix3D, ByVal block As BlockTableRecord, ByVal ta As Transaction, ByVal doc As Document, ByVal layerId As ObjectId, Optional ByVal eraseHelpObjects As Boolean = True) As List(Of DBObject)
+    Public Shared Function IfcRepresentationToCad(ByVal product As IfcProduct, ByVal representationItem As IfcRepresentation, ByVal matrix As XbimMatrix3D, ByVal block As BlockTableRecord, ByVal ta As Transaction, ByVal doc As Document, ByVal layerId As ObjectId, Optional ByVal eraseHelpObjects As Boolean = True) As List(Of DBObject)
         Dim AcadObjects As New List(Of DBObject)
 
 
         If Not representationItem Is Nothing Then
             For Each item In representationItem.Items
                 If Not item Is Nothing Then
-                    Dim representationItemdbObjColected = IfcRepresentaionItemToCad(product, item, matrix, block, ta, doc, layerId, eraseHelpObjects)
-                    If Not representationItemdbObjColected Is Nothing AndAlso representationItemdbObjColected.Count > 0 Then
-                        AcadObjects.AddRange(representationItemdbObjColected)
+                    Dim representationItemDbObjCollected = IfcRepresentationItemToCad(product, item, matrix, block, ta, doc, layerId, eraseHelpObjects)
+                    If Not representationItemDbObjCollected Is Nothing AndAlso representationItemDbObjCollected.Count > 0 Then
+                        AcadObjects.AddRange(representationItemDbObjCollected)
                     End If
                 End If
             Next
@@ -410,7 +410,7 @@ Public Class TORTERIO_IFC
     ''' <summary>
     ''' Dispatches on the item type; items of types not listed here produce nothing.
     ''' </summary>
-    Public Shared Function IfcRepresentaionItemToCad(ByVal product As IfcProduct, ByVal item As IfcRepresentationItem, ByVal matrix As XbimMatrix3D, ByVal block As BlockTableRecord, ByVal ta As Transaction, ByVal doc As Document, ByVal layerId As ObjectId, Optional ByVal eraseHelpObjects As Boolean = True) As List(Of DBObject)
+    Public Shared Function IfcRepresentationItemToCad(ByVal product As IfcProduct, ByVal item As IfcRepresentationItem, ByVal matrix As XbimMatrix3D, ByVal block As BlockTableRecord, ByVal ta As Transaction, ByVal doc As Document, ByVal layerId As ObjectId, Optional ByVal eraseHelpObjects As Boolean = True) As List(Of DBObject)
         Dim AcadObjects As New List(Of DBObject)
 
         If Not item Is Nothing Then
@@ -461,7 +461,7 @@ Public Class TORTERIO_IFC
                 AcadObjects.AddRange(areaSolidElements)
             ElseIf TypeOf item Is IfcBooleanClippingResult Then
                 Dim ibc As IfcBooleanClippingResult = item
-                Dim fo As List(Of DBObject) = IfcRepresentaionItemToCad(product, ibc.FirstOperand, matrix, block, ta, doc, layerId, eraseHelpObjects)
+                Dim fo As List(Of DBObject) = IfcRepresentationItemToCad(product, ibc.FirstOperand, matrix, block, ta, doc, layerId, eraseHelpObjects)
                 AcadObjects.AddRange(fo)
             End If
         End If
@@ -730,9 +730,9 @@ Public Class TORTERIO_IFC
             modsp.AppendEntity(retPoly)
             ta.AddNewlyCreatedDBObject(retPoly, True)
 
-            For Each segme In curve.Segments
-                If TypeOf segme.ParentCurve Is IfcPolyline Then
-                    For Each pTmp As IfcCartesianPoint In CType(segme.ParentCurve, IfcPolyline).Points
+            For Each segment In curve.Segments
+                If TypeOf segment.ParentCurve Is IfcPolyline Then
+                    For Each pTmp As IfcCartesianPoint In CType(segment.ParentCurve, IfcPolyline).Points
                         Dim np As XbimPoint3D = matrix.Transform(IFCHelper.Convert.IFCCartPointToIfcPoint3d(pTmp))
                         Dim apTmp As Point2d = CadHelper.IFCPointToAcadPoint2d(np)
                         If (nextPoints.Count = 0 OrElse Not CmpPoint(apTmp, nextPoints.Item(nextPoints.Count - 1))) Then
@@ -740,9 +740,9 @@ Public Class TORTERIO_IFC
                             CadHelper.AddPointToPoly(apTmp, retPoly)
                         End If
                     Next
-                ElseIf TypeOf segme.ParentCurve Is IfcTrimmedCurve Then
+                ElseIf TypeOf segment.ParentCurve Is IfcTrimmedCurve Then
 
-                    Dim trimmedcurve As IfcTrimmedCurve = CType(segme.ParentCurve, IfcTrimmedCurve)
+                    Dim trimmedcurve As IfcTrimmedCurve = CType(segment.ParentCurve, IfcTrimmedCurve)
                     If TypeOf trimmedcurve.BasisCurve Is IfcCircle Then
                         Dim ifccirc As IfcCircle = CType(trimmedcurve.BasisCurve, IfcCircle)
                         Dim acPos As IfcAxis2Placement2D = CType(CType(ifccirc, IfcConic).Position, IfcAxis2Placement2D)
@@ -795,7 +795,7 @@ Public Class TORTERIO_IFC
                         End If
 
                         Dim nextPoint As Point2d = tmp
-                        Dim fallundnr As Integer = -2
+                        Dim bulgeIndexOffset As Integer = -2
                         ' Without a vertex yet, both ends are appended. Otherwise there are three cases.
                         ' If the arc starts at the last vertex, its end is appended. If the arc
                         ' ends at the last vertex, its start is appended and the bulge sign is
@@ -834,7 +834,7 @@ Public Class TORTERIO_IFC
                         ' the second-to-last vertex. With 4 vertices after adding the arc, the key
                         ' is 2. Dictionary.Add throws if two arcs map to the same index, and that
                         ' ends the whole curve in the catch below.
-                        bulges.Add(retPoly.NumberOfVertices + fallundnr, bulge)
+                        bulges.Add(retPoly.NumberOfVertices + bulgeIndexOffset, bulge)
                         CadHelper.DisposeElement(circ, ta, False, False)
                     End If
                 End If
@@ -943,7 +943,7 @@ Public Class TORTERIO_IFC
                             faceBounds(ifc_face).Item1.Add(polyl3d)
                         ElseIf TypeOf ifc_face_bound Is IfcFaceBound Then
                             faceNegativBoundsPolylineList.Add(polyl3d)
-                            polyl3d.Color = CadHelper.SubtracttColor
+                            polyl3d.Color = CadHelper.SubtractColor
                             faceBounds(ifc_face).Item2.Add(polyl3d)
                         Else
                             facePolylineList.Add(polyl3d)
@@ -1337,10 +1337,10 @@ Public Class TORTERIO_IFC
         End If
     End Sub
 
-    Private Shared Sub CreateTorterioIfcPointsTest(ByVal db As Database, ByVal modsp As BlockTableRecord, ByRef ta As Transaction, ByVal torterioIfcPoints As List(Of TorterioIfcPoint), Optional ByVal prefix As String = "", Optional ByVal sufix As String = "")
+    Private Shared Sub CreateTorterioIfcPointsTest(ByVal db As Database, ByVal modsp As BlockTableRecord, ByRef ta As Transaction, ByVal torterioIfcPoints As List(Of TorterioIfcPoint), Optional ByVal prefix As String = "", Optional ByVal suffix As String = "")
         If Not torterioIfcPoints Is Nothing AndAlso torterioIfcPoints.Count > 0 Then
             For Each ifcpt As TorterioIfcPoint In torterioIfcPoints
-                Dim namePoint As String = prefix & ifcpt.IfcClass & sufix
+                Dim namePoint As String = prefix & ifcpt.IfcClass & suffix
                 Dim lay3 As ObjectId = TORTERIOAcTools.createLayer(ta, db, namePoint, 7)
                 Dim p As DBPoint = New DBPoint(New Point3d(ifcpt.x, ifcpt.y, ifcpt.z))
                 p.LayerId = lay3
@@ -1353,12 +1353,12 @@ Public Class TORTERIO_IFC
     ''' Inserts the given block at each collected point, on a layer per IFC class. Points are
     ''' numbered per class from 1, so the third point of a class gets BEZ "&lt;class&gt;_003".
     ''' </summary>
-    Private Shared Sub CreateTorterioIfcPoints(ByVal db As Database, ByVal modsp As BlockTableRecord, ByRef ta As Transaction, ByVal torterioIfcPoints As List(Of TorterioIfcPoint), ByVal blkName As String, Optional ByVal prefix As String = "", Optional ByVal sufix As String = "")
+    Private Shared Sub CreateTorterioIfcPoints(ByVal db As Database, ByVal modsp As BlockTableRecord, ByRef ta As Transaction, ByVal torterioIfcPoints As List(Of TorterioIfcPoint), ByVal blkName As String, Optional ByVal prefix As String = "", Optional ByVal suffix As String = "")
         If Not torterioIfcPoints Is Nothing AndAlso torterioIfcPoints.Count > 0 Then
             Dim pointIncrement As New Dictionary(Of String, Integer)
             For Each ifcpt As TorterioIfcPoint In torterioIfcPoints
 
-                Dim namePoint As String = prefix & ifcpt.IfcClass & sufix
+                Dim namePoint As String = prefix & ifcpt.IfcClass & suffix
                 Dim lay3 As ObjectId = TORTERIOAcTools.createLayer(ta, db, namePoint, 7)
 
                 If Not pointIncrement.ContainsKey(ifcpt.IfcClass) Then
@@ -1397,7 +1397,7 @@ Public Class TORTERIO_IFC
     ''' </summary>
     Private Shared Function CreateErrorBlock(ByVal ta As Transaction, ByVal doc As Document) As BlockTableRecord
 
-        If Not TORTERIOAcTools.BlockExistsInDocument(ta, doc, m_ErrorBlocName) Then
+        If Not TORTERIOAcTools.BlockExistsInDocument(ta, doc, m_ErrorBlockName) Then
 
             Dim mod_sp As BlockTable = CType(ta.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite), BlockTable)
 
@@ -1406,7 +1406,7 @@ Public Class TORTERIO_IFC
             CType(ta.GetObject(lay1, OpenMode.ForWrite), LayerTableRecord).IsFrozen = True
 
             Dim block As BlockTableRecord = New BlockTableRecord
-            block.Name = m_ErrorBlocName
+            block.Name = m_ErrorBlockName
             block.Origin = New Point3d(0, 0, 0)
             m_ErrorBlockDef = block
             mod_sp.Add(m_ErrorBlockDef)
@@ -1476,7 +1476,7 @@ Public Class TORTERIO_IFC
         End If
         Dim mod_sp As BlockTableRecord = TORTERIOAcTools.getModelSpace(ta, modsp.Database)
 
-        Dim blockRef As ObjectId = TORTERIOAcTools.BlockRefInsert(ta, mod_sp, m_ErrorBlocName, Nothing, position, Nothing, New Scale3d(1, 1, 1))
+        Dim blockRef As ObjectId = TORTERIOAcTools.BlockRefInsert(ta, mod_sp, m_ErrorBlockName, Nothing, position, Nothing, New Scale3d(1, 1, 1))
         If Not blockRef.IsNull Then
 
             Dim blockRef2 As BlockReference = CType(TORTERIOAcTools.getObjectByObjectID(ta, blockRef, OpenMode.ForWrite), BlockReference)
