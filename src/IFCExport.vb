@@ -157,8 +157,8 @@ Public Class IFCExport
         Dim modsp As Teigha.DatabaseServices.BlockTableRecord
         modsp = TORTERIOAcTools.getModelSpace(ta, doc.Database, OpenMode.ForWrite)
         Dim ifcProductRepresentations As New Dictionary(Of String, IfcProductRepresentation)
-        For Each asd As ObjectId In modsp
-            Dim dbo As Teigha.DatabaseServices.DBObject = ta.GetObject(asd, OpenMode.ForRead)
+        For Each id As ObjectId In modsp
+            Dim dbo As Teigha.DatabaseServices.DBObject = ta.GetObject(id, OpenMode.ForRead)
             If dbo Is Nothing Then
             Else
                 Select Case True
@@ -242,13 +242,13 @@ Public Class IFCExport
         ' A null reference or block record yields an empty list rather than an exception.
         Dim blkTableRecord As BlockTableRecord = ta.GetObject(blk.BlockTableRecord, OpenMode.ForWrite)
         If blkTableRecord Is Nothing Then Return result
-        Dim transfor As Matrix3d = blk.BlockTransform
+        Dim transform As Matrix3d = blk.BlockTransform
         ' A Matrix3d left as Nothing is the all-zero default, so an omitted transform and an
         ' explicit identity both fall back to this reference's own BlockTransform. Any other
         ' matrix replaces BlockTransform entirely, so a caller passing one must already have this
         ' block's transform folded in, as the nested-block case below does.
         If Not matrix3D = Nothing AndAlso Not matrix3D = Matrix3d.Identity Then
-            transfor = matrix3D
+            transform = matrix3D
         End If
         For Each elementId As ObjectId In blkTableRecord
             Dim dbObj As DBObject = ta.GetObject(elementId, OpenMode.ForRead)
@@ -259,20 +259,20 @@ Public Class IFCExport
                 Select Case dbObj.GetType.FullName
                     Case GetType(Solid3d).FullName
                         Dim solid As Teigha.DatabaseServices.Solid3d = dbObj
-                        Dim brep = CadHelper.CadSolid3DToIfcFacetedBrep(ta, modsp, solid, ifcStore, MaxSubdivisions, transfor)
+                        Dim brep = CadHelper.CadSolid3DToIfcFacetedBrep(ta, modsp, solid, ifcStore, MaxSubdivisions, transform)
                         If Not brep Is Nothing Then
                             result.Add(brep)
                         End If
                     Case GetType(Teigha.DatabaseServices.BlockReference).FullName
                         Dim srcBlk As Teigha.DatabaseServices.BlockReference = dbObj
-                        Dim newTransform As Matrix3d = transfor
+                        Dim newTransform As Matrix3d = transform
                         If Not srcBlk.BlockTransform = Matrix3d.Identity Then
                             ' The parent transform goes on the left, so the nested reference's
                             ' transform applies first and the parent's after. For example, a
                             ' parent translated by (10,0,0) holding a nested block translated by
                             ' (0,5,0) places the nested solids at (10,5,0). Skipping the multiply
                             ' for identity gives the same matrix as multiplying.
-                            newTransform = transfor * srcBlk.BlockTransform
+                            newTransform = transform * srcBlk.BlockTransform
                         End If
                         Dim facetedBreps = BlkToIfcFacetedBreps(ta, srcBlk, ifcStore, building, modsp, newTransform)
                         If Not facetedBreps Is Nothing AndAlso facetedBreps.Count > 0 Then
@@ -304,9 +304,9 @@ Public Class IFCExport
         Dim blkTableRecord As BlockTableRecord = ta.GetObject(blk.BlockTableRecord, OpenMode.ForWrite)
         If blkTableRecord Is Nothing Then Return result
         Dim shapeRep As IfcShapeRepresentation = Nothing
-        Dim transfor As Matrix3d = blk.BlockTransform
+        Dim transform As Matrix3d = blk.BlockTransform
         If Not matrix3D = Nothing AndAlso Not matrix3D = Matrix3d.Identity Then
-            transfor = matrix3D
+            transform = matrix3D
         End If
         For Each elementId As ObjectId In blkTableRecord
             Dim dbObj As DBObject = ta.GetObject(elementId, OpenMode.ForRead)
@@ -314,7 +314,7 @@ Public Class IFCExport
                 Select Case dbObj.GetType.FullName
                     Case GetType(Solid3d).FullName
                         Dim solid As Teigha.DatabaseServices.Solid3d = dbObj
-                        Dim brep = CadHelper.CadSolid3DToIfcFacetedBrep(ta, modsp, solid, ifcStore, MaxSubdivisions, transfor)
+                        Dim brep = CadHelper.CadSolid3DToIfcFacetedBrep(ta, modsp, solid, ifcStore, MaxSubdivisions, transform)
                         If Not brep Is Nothing Then
                             ' The representation is created on the first converted solid, so a
                             ' block without solids adds none. It lands in the result at that
@@ -327,9 +327,9 @@ Public Class IFCExport
                         End If
                     Case GetType(Teigha.DatabaseServices.BlockReference).FullName
                         Dim srcBlk As Teigha.DatabaseServices.BlockReference = dbObj
-                        Dim newTransform As Matrix3d = transfor
+                        Dim newTransform As Matrix3d = transform
                         If Not srcBlk.BlockTransform = Matrix3d.Identity Then
-                            newTransform = transfor * srcBlk.BlockTransform
+                            newTransform = transform * srcBlk.BlockTransform
                         End If
                         Dim shapeRepresentations = BlkToIfcShapeRepresentation(ta, srcBlk, ifcStore, building, modsp, newTransform)
                         If Not shapeRepresentations Is Nothing AndAlso shapeRepresentations.Count > 0 Then

@@ -65,8 +65,8 @@ Public Class TORTERIO_IFC
             Dim layerDict As New Dictionary(Of String, ObjectId)
             Dim blkDic As New Dictionary(Of Type, List(Of BlockReference))
 
-            Dim mod_att As BlockTableRecord
-            Dim mod_sp As BlockTable
+            Dim mod_sp As BlockTableRecord
+            Dim blkTable As BlockTable
 
             Dim lay_Att_Id As ObjectId
             Dim lay_Blk_Id As ObjectId
@@ -75,8 +75,8 @@ Public Class TORTERIO_IFC
             store = IfcStore.Open(filename)
             Dim ifcElements As List(Of IfcProduct) = IFCHelper.GetInstances(Of IfcProduct)(store)
 
-            mod_att = TORTERIOAcTools.getModelSpace(ta, doc.Database)
-            mod_sp = Nothing
+            mod_sp = TORTERIOAcTools.getModelSpace(ta, doc.Database)
+            blkTable = Nothing
 
             lay_Att_Id = TORTERIOAcTools.createLayer(ta, doc.Database, "TORTERIO_IFC_Attribute", 10)
             lay_Blk_Id = TORTERIOAcTools.createLayer(ta, doc.Database, "TORTERIO_IFC_Bloecke", 10)
@@ -124,11 +124,11 @@ Public Class TORTERIO_IFC
                             ta = doc.Database.TransactionManager.StartTransaction()
 
                             ' Objects opened by the committed transaction can no longer be used,
-                            ' so model space and the layer ids are fetched again. mod_sp is
+                            ' so model space and the layer ids are fetched again. blkTable is
                             ' cleared so the block table is reopened under the new transaction
                             ' below.
-                            mod_att = TORTERIOAcTools.getModelSpace(ta, doc.Database)
-                            mod_sp = Nothing
+                            mod_sp = TORTERIOAcTools.getModelSpace(ta, doc.Database)
+                            blkTable = Nothing
                             lay_Att_Id = TORTERIOAcTools.createLayer(ta, doc.Database, "TORTERIO_IFC_Attribute", 10)
                             lay_Blk_Id = TORTERIOAcTools.createLayer(ta, doc.Database, "TORTERIO_IFC_Bloecke", 10)
                             ' Forcing a full collection frees managed wrappers released by the
@@ -145,8 +145,8 @@ Public Class TORTERIO_IFC
 
                         ' Reopened here after each commit; only the block creation below writes to
                         ' it.
-                        If mod_sp Is Nothing Then
-                            mod_sp = CType(ta.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite), BlockTable)
+                        If blkTable Is Nothing Then
+                            blkTable = CType(ta.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite), BlockTable)
 
                         End If
 
@@ -168,7 +168,7 @@ Public Class TORTERIO_IFC
                                 ' is inserted at the origin.
                                 Dim worldcoord = store_TG(product).WorldMatrix
 
-                                ' Every entity starts on layer 0; CreateTestLayer later moves it
+                                ' Every entity starts on layer 0; EntitiesToLayer later moves it
                                 ' to the layer of its IFC type.
                                 Dim acadObjLayerId As ObjectId = doc.Database.LayerZero
 
@@ -176,7 +176,7 @@ Public Class TORTERIO_IFC
                                 Dim productBlk As BlockTableRecord
                                 ' Without createBlocks, the geometry goes straight into model
                                 ' space and no block reference or attributes are made.
-                                productBlk = mod_att
+                                productBlk = mod_sp
                                 If createBlocks Then
                                     ' The appended Guid keeps the name unique even when the same
                                     ' file is imported twice into one drawing, since label and
@@ -187,7 +187,7 @@ Public Class TORTERIO_IFC
                                     Dim newBlk As New BlockTableRecord
                                     newBlk.Name = BlkName
                                     productBlk = newBlk
-                                    mod_sp.Add(productBlk)
+                                    blkTable.Add(productBlk)
                                     ta.AddNewlyCreatedDBObject(productBlk, True)
 
                                 End If
@@ -205,7 +205,7 @@ Public Class TORTERIO_IFC
 
                                 If createBlocks Then
                                     Dim properties = IFCHelper.GetProductProperties(product)
-                                    Dim prodBlkRef As BlockReference = CreateElementBlock(product, productBlk, mod_att, ta, doc, lay_Blk_Id, lay_Att_Id, properties)
+                                    Dim prodBlkRef As BlockReference = CreateElementBlock(product, productBlk, mod_sp, ta, doc, lay_Blk_Id, lay_Att_Id, properties)
                                     If Not prodBlkRef Is Nothing Then
                                         If Not blkDic.ContainsKey(product.GetType()) Then
                                             blkDic.Add(product.GetType(), New List(Of BlockReference))
@@ -219,7 +219,7 @@ Public Class TORTERIO_IFC
                                                           Not tAcadObject.IsDisposed AndAlso
                                                           Not tAcadObject.IsErased).ToList
                                 If Create3DElements Then
-                                    CadHelper.SurfacesToSolids(productAcEntities, productBlk, mod_att, ta, product, eraseHelpObjects)
+                                    CadHelper.SurfacesToSolids(productAcEntities, productBlk, mod_sp, ta, product, eraseHelpObjects)
                                 End If
 
                                 ' Filtered again after SurfacesToSolids, so entries it erased or
@@ -269,19 +269,19 @@ Public Class TORTERIO_IFC
                 ' Openings are cut only in 3D mode, because the subtraction works on Solid3d
                 ' entities.
                 If Create3DElements Then
-                    CutOpenings(torterioObjects, mod_att, ta)
+                    CutOpenings(torterioObjects, mod_sp, ta)
                 End If
 
 
                 ' Types come from every imported product, including those without geometry, so a
                 ' layer may be created that stays empty.
-                CreateTestLayer(doc, ta, importedIfcObjectDic, torterioObjects, LayerPrefix)
+                EntitiesToLayer(doc, ta, importedIfcObjectDic, torterioObjects, LayerPrefix)
 
                 BlkToLayer(doc, ta, blkDic, LayerPrefix)
                 If Not String.IsNullOrEmpty(pointBlkName) Then
                     ' Survey point blocks are made only when a block name is given. Their layers
                     ' take the prefix followed by "Point_".
-                    CreateTorterioIfcPoints(doc.Database, mod_att, ta, IFC_Points, pointBlkName, LayerPrefix & "Point_")
+                    CreateTorterioIfcPoints(doc.Database, mod_sp, ta, IFC_Points, pointBlkName, LayerPrefix & "Point_")
                 End If
 
 
@@ -301,17 +301,17 @@ Public Class TORTERIO_IFC
     ''' at 10 and rises by 5 per type, so the third type gets 20. Parts stored under their parent's
     ''' label follow the parent's type.
     ''' </summary>
-    Private Shared Sub CreateTestLayer(ByVal doc As Document, ByRef ta As Transaction, ByVal ifcElements As Dictionary(Of Type, Dictionary(Of Integer, IfcProduct)), ByVal torterioElements As Dictionary(Of Integer, TorterioIfcBase), Optional ByVal prefix As String = "", Optional ByVal suffix As String = "")
+    Private Shared Sub EntitiesToLayer(ByVal doc As Document, ByRef ta As Transaction, ByVal ifcElements As Dictionary(Of Type, Dictionary(Of Integer, IfcProduct)), ByVal torterioElements As Dictionary(Of Integer, TorterioIfcBase), Optional ByVal prefix As String = "", Optional ByVal suffix As String = "")
         Dim colorIndex As Short = 10
 
         If Not ifcElements Is Nothing AndAlso Not ifcElements Is Nothing Then
             For Each typeGroup As KeyValuePair(Of Type, Dictionary(Of Integer, IfcProduct)) In ifcElements
                 Try
                     Dim layername = prefix & typeGroup.Key.Name & suffix
-                    Dim testLayer As ObjectId = TORTERIOAcTools.createLayer(ta, doc.Database, layername, colorIndex)
+                    Dim layer As ObjectId = TORTERIOAcTools.createLayer(ta, doc.Database, layername, colorIndex)
                     ' Opening bodies are kept but hidden by freezing their layer.
                     If typeGroup.Key.Name = GetType(IfcOpeningElement).Name Then
-                        CType(ta.GetObject(testLayer, OpenMode.ForWrite), LayerTableRecord).IsFrozen = True
+                        CType(ta.GetObject(layer, OpenMode.ForWrite), LayerTableRecord).IsFrozen = True
                     End If
 
                     If Not typeGroup.Value Is Nothing Then
@@ -334,7 +334,7 @@ Public Class TORTERIO_IFC
                                                 If TypeOf obj Is Line AndAlso obj.Layer = "TORTERIO_IFC_Line_EXV" Then
                                                     Continue For
                                                 End If
-                                                obj.LayerId = testLayer
+                                                obj.LayerId = layer
                                             End If
                                         Catch ex As Exception
                                         End Try
@@ -354,7 +354,7 @@ Public Class TORTERIO_IFC
     End Sub
     ''' <summary>
     ''' Puts each product's block reference on a layer named after its IFC type, all in colour 7.
-    ''' With the same prefix and suffix, these names match the layers made in CreateTestLayer.
+    ''' With the same prefix and suffix, these names match the layers made in EntitiesToLayer.
     ''' </summary>
     Private Shared Sub BlkToLayer(ByVal doc As Document, ByRef ta As Transaction, ByVal blks As Dictionary(Of Type, List(Of BlockReference)), Optional ByVal prefix As String = "", Optional ByVal suffix As String = "")
         Const colorIndex As Short = 7
@@ -580,10 +580,10 @@ Public Class TORTERIO_IFC
                 Dim polylist As List(Of DBObject) = IfcCompositeCurveToCad(product, arbClosProfDef.OuterCurve, XbimMatrix3D.Identity, modsp, ta, layerId)
                 If Create3DElements Then
                     For Each poly As Polyline In polylist
-                        Dim Bulges = CadHelper.PrepareExtrudeCurve(modsp, ta, poly, dir, xfmx, product, eraseHelpObjects, Create3DElements)
-                        If Not Bulges Is Nothing AndAlso Bulges.Count > 0 Then
-                            For Each extrudedBulge In Bulges
-                                AcadObjects.Add(extrudedBulge)
+                        Dim extrudedObjects = CadHelper.PrepareExtrudeCurve(modsp, ta, poly, dir, xfmx, product, eraseHelpObjects, Create3DElements)
+                        If Not extrudedObjects Is Nothing AndAlso extrudedObjects.Count > 0 Then
+                            For Each extrudedObject In extrudedObjects
+                                AcadObjects.Add(extrudedObject)
                             Next
                         End If
 
@@ -652,10 +652,10 @@ Public Class TORTERIO_IFC
             modsp.AppendEntity(circle)
             ta.AddNewlyCreatedDBObject(circle, True)
             If Create3DElements Then
-                Dim Bulges = CadHelper.PrepareExtrudeCurve(modsp, ta, circle, dir, xfmx, product, eraseHelpObjects, Create3DElements)
-                If Not Bulges Is Nothing AndAlso Bulges.Count > 0 Then
-                    For Each extrudedBulge In Bulges
-                        AcadObjects.Add(extrudedBulge)
+                Dim extrudedObjects = CadHelper.PrepareExtrudeCurve(modsp, ta, circle, dir, xfmx, product, eraseHelpObjects, Create3DElements)
+                If Not extrudedObjects Is Nothing AndAlso extrudedObjects.Count > 0 Then
+                    For Each extrudedObject In extrudedObjects
+                        AcadObjects.Add(extrudedObject)
                     Next
                 End If
             End If
@@ -706,10 +706,10 @@ Public Class TORTERIO_IFC
             poly3d.Closed = True
             poly3d.LayerId = layerId
 
-            Dim Bulges = CadHelper.PrepareExtrudeCurve(modsp, ta, poly3d, dir, xfmx, product, eraseHelpObjects, Create3DElements)
-            If Not Bulges Is Nothing AndAlso Bulges.Count > 0 Then
-                For Each b In Bulges
-                    AcadObjects.Add(b)
+            Dim extrudedObjects = CadHelper.PrepareExtrudeCurve(modsp, ta, poly3d, dir, xfmx, product, eraseHelpObjects, Create3DElements)
+            If Not extrudedObjects Is Nothing AndAlso extrudedObjects.Count > 0 Then
+                For Each extrudedObject In extrudedObjects
+                    AcadObjects.Add(extrudedObject)
                 Next
             End If
         End If
@@ -1399,7 +1399,7 @@ Public Class TORTERIO_IFC
 
         If Not TORTERIOAcTools.BlockExistsInDocument(ta, doc, m_ErrorBlockName) Then
 
-            Dim mod_sp As BlockTable = CType(ta.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite), BlockTable)
+            Dim blkTable As BlockTable = CType(ta.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite), BlockTable)
 
             Dim lay1 As ObjectId = TORTERIOAcTools.createLayer(ta, doc.Database, "TORTERIO_Error_Att", 7)
             Dim lay2 As ObjectId = TORTERIOAcTools.createLayer(ta, doc.Database, "TORTERIO_Error", 7)
@@ -1409,7 +1409,7 @@ Public Class TORTERIO_IFC
             block.Name = m_ErrorBlockName
             block.Origin = New Point3d(0, 0, 0)
             m_ErrorBlockDef = block
-            mod_sp.Add(m_ErrorBlockDef)
+            blkTable.Add(m_ErrorBlockDef)
             ta.AddNewlyCreatedDBObject(m_ErrorBlockDef, True)
             'Attribute
             Dim att1 As AttributeDefinition = New AttributeDefinition()

@@ -24,9 +24,9 @@ Public Class TORTERIO_IFCFuncDefsForExternCalls
                 'no labels loaded for room ceiling elevation
             Else
                 colLabels = New Teigha.DatabaseServices.DBObjectCollection
-                Dim ssetWindowLabels As Bricscad.EditorInput.SelectionSet = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByBlockNames(AcadDoc.Editor, LabelBlockName, LabelLayername, True, False, "")
-                If ssetWindowLabels IsNot Nothing AndAlso ssetWindowLabels.GetObjectIds IsNot Nothing Then
-                    For Each curObjId As Teigha.DatabaseServices.ObjectId In ssetWindowLabels.GetObjectIds
+                Dim ssetLabels As Bricscad.EditorInput.SelectionSet = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByBlockNames(AcadDoc.Editor, LabelBlockName, LabelLayername, True, False, "")
+                If ssetLabels IsNot Nothing AndAlso ssetLabels.GetObjectIds IsNot Nothing Then
+                    For Each curObjId As Teigha.DatabaseServices.ObjectId In ssetLabels.GetObjectIds
                         ' Invalid or erased ids are skipped before opening, so only live labels
                         ' are matched.
                         If curObjId.IsValid AndAlso curObjId.IsErased = False Then
@@ -44,7 +44,7 @@ Public Class TORTERIO_IFCFuncDefsForExternCalls
                 If polyData IsNot Nothing Then
 
                     Dim mPoly As New TORTERIO.TORTERIOAcadConn.MPolygon_TORTERIO(curPolyObj)
-                    Dim blnClosedCurve As Boolean = False
+                    Dim blnLabelFound As Boolean = False
                     'Import LabelBlocks/Labels
                     If colLabels IsNot Nothing AndAlso colLabels.Count > 0 Then
                         For Each curBlock As Teigha.DatabaseServices.BlockReference In colLabels
@@ -71,7 +71,7 @@ Public Class TORTERIO_IFCFuncDefsForExternCalls
                                 End If
 
                                 retList.Add(curIFCPolygon)
-                                blnClosedCurve = True
+                                blnLabelFound = True
                                 Exit For
                             End If
                         Next
@@ -79,7 +79,7 @@ Public Class TORTERIO_IFCFuncDefsForExternCalls
 
                     ' A polygon without a matching label gets the default heights and Nothing for
                     ' Attributes, so consumers of Attributes must handle Nothing.
-                    If blnClosedCurve = False Then
+                    If blnLabelFound = False Then
                         'No reference block found, use defaults
                         Dim curIFCPolygon As IFCPolygon
                         Dim Attributes As Dictionary(Of String, String) = Nothing
@@ -371,15 +371,15 @@ Public Class TORTERIO_IFCFuncDefsForExternCalls
 
                     Dim BorderDoorList As List(Of IFCPolygon) = getPolygons(AcadDoc, TrAct, Door_BorderLayer, Door_BlockLayer, Door_BlockName, 0, 2.0, Door_ElevationMultiplier)
                     If BorderDoorList IsNot Nothing AndAlso BorderDoorList.Count > 0 Then
-                        For Each curBorderDoorList As IFCPolygon In BorderDoorList
+                        For Each curBorderDoor As IFCPolygon In BorderDoorList
                             Try
-                                ObjIFCStore.addDoor(BuildingName, curBorderDoorList.PolyObj, curBorderDoorList.ElevMax, curBorderDoorList.Attributes)
+                                ObjIFCStore.addDoor(BuildingName, curBorderDoor.PolyObj, curBorderDoor.ElevMax, curBorderDoor.Attributes)
                                 ' Fills the wall above the door up to the highest wall top. For
                                 ' example, with door top 2.0 and MaxElevWall 3.0, a wall piece
                                 ' from 2.0 to 3.0 is added. Nothing is added when the door reaches
                                 ' or passes the wall top.
-                                If curBorderDoorList.ElevMax < MaxElevWall Then
-                                    ObjIFCStore.addWall(BuildingName, curBorderDoorList.PolyObj, curBorderDoorList.ElevMax, MaxElevWall, Nothing)
+                                If curBorderDoor.ElevMax < MaxElevWall Then
+                                    ObjIFCStore.addWall(BuildingName, curBorderDoor.PolyObj, curBorderDoor.ElevMax, MaxElevWall, Nothing)
                                 End If
 
                             Catch ex As Exception
@@ -392,19 +392,19 @@ Public Class TORTERIO_IFCFuncDefsForExternCalls
                     ' gives 0.9.
                     Dim BorderWindowList As List(Of IFCPolygon) = getPolygons(AcadDoc, TrAct, Window_BorderLayer, Window_BlockLayer, Window_BlockName, 0.9, 1.9, Window_ElevationMultiplier)
                     If BorderWindowList IsNot Nothing AndAlso BorderWindowList.Count > 0 Then
-                        For Each curBorderWindowList As IFCPolygon In BorderWindowList
+                        For Each curBorderWindow As IFCPolygon In BorderWindowList
                             Try
-                                ObjIFCStore.addWindow(BuildingName, curBorderWindowList.PolyObj, curBorderWindowList.ElevMin, curBorderWindowList.ElevMax, curBorderWindowList.Attributes)
+                                ObjIFCStore.addWindow(BuildingName, curBorderWindow.PolyObj, curBorderWindow.ElevMin, curBorderWindow.ElevMax, curBorderWindow.Attributes)
                                 ' Fills the parapet below the sill down to the lowest wall base.
                                 ' For example, with sill 0.9 and MinElevWall 0.0, a wall piece
                                 ' from 0.0 to 0.9 is added.
-                                If curBorderWindowList.ElevMin > MinElevWall Then
-                                    ObjIFCStore.addWall(BuildingName, curBorderWindowList.PolyObj, MinElevWall, curBorderWindowList.ElevMin, Nothing)
+                                If curBorderWindow.ElevMin > MinElevWall Then
+                                    ObjIFCStore.addWall(BuildingName, curBorderWindow.PolyObj, MinElevWall, curBorderWindow.ElevMin, Nothing)
                                 End If
                                 ' Fills the wall above the window up to MaxElevWall, in the same
                                 ' way as for doors.
-                                If curBorderWindowList.ElevMax < MaxElevWall Then
-                                    ObjIFCStore.addWall(BuildingName, curBorderWindowList.PolyObj, curBorderWindowList.ElevMax, MaxElevWall, Nothing)
+                                If curBorderWindow.ElevMax < MaxElevWall Then
+                                    ObjIFCStore.addWall(BuildingName, curBorderWindow.PolyObj, curBorderWindow.ElevMax, MaxElevWall, Nothing)
                                 End If
                             Catch ex As Exception
                                 'Skip element

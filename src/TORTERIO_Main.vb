@@ -57,9 +57,9 @@ Public Class TORTERIO_Main
 			Dim ls_IFCPath As String = GetIFCFile()
 
 			If ls_IFCPath <> String.Empty Then
-				Dim la_UseBricsCAD As Boolean = True
-				Dim la_Test As Boolean = True
-				Dim la_InsertLayout As Boolean = True
+				Dim la_EraseHelpObjects As Boolean = True
+				Dim la_Create3D As Boolean = True
+				Dim la_CreateBlocks As Boolean = True
 
 				lo_Transaction = lo_Doc.TransactionManager.StartTransaction()
 
@@ -76,7 +76,7 @@ Public Class TORTERIO_Main
 				la_SymbolDWGFile = ""
 
 				Call TORTERIO_IFC.Import(lo_Doc, lo_Transaction, ls_IFCPath,
-						la_UseBricsCAD, la_InsertLayout, False, "TORTERIO_", "", la_Test, False, la_SymbolDWGFile)
+						la_EraseHelpObjects, la_CreateBlocks, False, "TORTERIO_", "", la_Create3D, False, la_SymbolDWGFile)
 
 				' Commit is reached only when the import returns normally; otherwise the Finally
 				' disposes the open transaction uncommitted, which aborts its changes.
