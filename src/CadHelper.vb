@@ -1189,7 +1189,7 @@ Public Class CadHelper
                 Next
 
                 'Add the Face to the Brep
-                CType(ifcBrep.Outer, Xbim.Ifc2x3.TopologyResource.IfcConnectedFaceSet).CfsFaces.Add(ifcFace)
+                ifcBrep.Outer.CfsFaces.Add(ifcFace)
 
             Next
         Else

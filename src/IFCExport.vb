@@ -171,7 +171,7 @@ Public Class IFCExport
                             ' name holds only the most recent reference and is read back
                             ' immediately on the next line.
                             ifcProductRepresentations.Item(ent.Name.ToLower) = BlkToIFCRepresentation(ta, ent, ifcStore, building, modsp)
-                            Dim ifc = CadHelper.BlkToIFC(ta, ent, ifcStore, building,
+                            CadHelper.BlkToIFC(ta, ent, ifcStore, building,
                                                         ifcProductRepresentations.Item(ent.Name.ToLower))
                         End If
                     Case TypeOf dbo Is Solid3d

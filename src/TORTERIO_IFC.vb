@@ -304,7 +304,7 @@ Public Class TORTERIO_IFC
     Private Shared Sub EntitiesToLayer(ByVal doc As Document, ByRef ta As Transaction, ByVal ifcElements As Dictionary(Of Type, Dictionary(Of Integer, IfcProduct)), ByVal torterioElements As Dictionary(Of Integer, TorterioIfcBase), Optional ByVal prefix As String = "", Optional ByVal suffix As String = "")
         Dim colorIndex As Short = 10
 
-        If Not ifcElements Is Nothing AndAlso Not ifcElements Is Nothing Then
+        If Not ifcElements Is Nothing Then
             For Each typeGroup As KeyValuePair(Of Type, Dictionary(Of Integer, IfcProduct)) In ifcElements
                 Try
                     Dim layername = prefix & typeGroup.Key.Name & suffix
@@ -358,7 +358,7 @@ Public Class TORTERIO_IFC
     ''' </summary>
     Private Shared Sub BlkToLayer(ByVal doc As Document, ByRef ta As Transaction, ByVal blks As Dictionary(Of Type, List(Of BlockReference)), Optional ByVal prefix As String = "", Optional ByVal suffix As String = "")
         Const colorIndex As Short = 7
-        If Not blks Is Nothing AndAlso Not blks Is Nothing Then
+        If Not blks Is Nothing Then
             For Each typeGroup As KeyValuePair(Of Type, List(Of BlockReference)) In blks
                 Try
                     Dim layername = prefix & typeGroup.Key.Name & suffix
@@ -518,8 +518,7 @@ Public Class TORTERIO_IFC
         Dim AcadObjects As New List(Of DBObject)
 
         Dim v As XbimVector3D = XbimVector3D.Multiply(CType(areaSolid.Depth, Double), IFCHelper.Convert.IFCDirectionToVector3d(areaSolid.ExtrudedDirection))
-        Dim vtmp As Vector3d = CadHelper.IFCVectorToAcadVector3d(v)
-        Dim dir As Vector3d = vtmp
+        Dim dir As Vector3d = CadHelper.IFCVectorToAcadVector3d(v)
 
         Dim angle As Double = 0
         Dim xAxis As Vector3d = New Vector3d(1, 0, 0)
@@ -568,9 +567,7 @@ Public Class TORTERIO_IFC
         If TypeOf areaSolid.SweptArea Is IfcArbitraryClosedProfileDef Then
             'check if Poly
             Dim arbClosProfDef As IfcArbitraryClosedProfileDef = areaSolid.SweptArea
-            Dim profilePointCounter As Integer = 0
             Dim nextProfilePointCoordination As List(Of Point3d) = New List(Of Point3d)
-            Dim nextProfilePointCoordination1 As List(Of Point3d) = New List(Of Point3d)
 
             If TypeOf arbClosProfDef.OuterCurve Is IfcCompositeCurve Then
 
@@ -600,8 +597,8 @@ Public Class TORTERIO_IFC
                     End If
 
                     'Add if length > 0 and target is not Start
-                    If (nextProfilePointCoordination1.Count = 0 OrElse Not CmpPoint(np, nextProfilePointCoordination1.Item(nextProfilePointCoordination1.Count - 1))) Then
-                        nextProfilePointCoordination1.Add(np)
+                    If (nextProfilePointCoordination.Count = 0 OrElse Not CmpPoint(np, nextProfilePointCoordination.Item(nextProfilePointCoordination.Count - 1))) Then
+                        nextProfilePointCoordination.Add(np)
                         CadHelper.AddPointTo3dPoly(np, poly3d, ta)
                     End If
                 Next
@@ -609,7 +606,7 @@ Public Class TORTERIO_IFC
         ElseIf TypeOf areaSolid.SweptArea Is IfcRectangleProfileDef Then
             Dim rect As IfcRectangleProfileDef = CType(areaSolid.SweptArea, IfcRectangleProfileDef)
 
-            Dim coordPnt As XbimPoint3D = IFCHelper.Convert.IFCCartPointToIfcPoint3d(CType(rect.Position, IfcAxis2Placement2D).Location)
+            Dim coordPnt As XbimPoint3D = IFCHelper.Convert.IFCCartPointToIfcPoint3d(rect.Position.Location)
             ' The rectangle is centred on its position location: XDim 4 and YDim 2 at (0,0) give
             ' corners (-2,-1), (2,-1), (2,1), (-2,1).
             Dim dimx As Double = rect.XDim.Value
@@ -619,7 +616,7 @@ Public Class TORTERIO_IFC
             ' The rotation is the angle of RefDirection about Z around the location, so (0,1)
             ' gives π/2. Without a RefDirection, the corners stay axis-aligned.
             If Not rect.Position.RefDirection Is Nothing Then
-                angle = Math.Atan2(CType(rect.Position, IfcAxis2Placement2D).RefDirection.Y, CType(rect.Position, IfcAxis2Placement2D).RefDirection.X)
+                angle = Math.Atan2(rect.Position.RefDirection.Y, rect.Position.RefDirection.X)
             End If
             agmx = Matrix3d.Rotation(angle, New Vector3d(0, 0, 1), CadHelper.IFCPointToAcadPoint3d(coordPnt))
 
@@ -638,7 +635,7 @@ Public Class TORTERIO_IFC
             CadHelper.AddPointTo3dPoly(p4, poly3d, ta, agmx)
         ElseIf TypeOf areaSolid.SweptArea Is IfcCircleProfileDef Then
             Dim circProfile As IfcCircleProfileDef = CType(areaSolid.SweptArea, IfcCircleProfileDef)
-            Dim coordPnt As XbimPoint3D = IFCHelper.Convert.IFCCartPointToIfcPoint3d(CType(circProfile.Position, IfcAxis2Placement2D).Location)
+            Dim coordPnt As XbimPoint3D = IFCHelper.Convert.IFCCartPointToIfcPoint3d(circProfile.Position.Location)
             Dim radius As Double = circProfile.Radius.Value
             Dim refPnt = coordPnt
             If Not Create3DElements Then
@@ -672,7 +669,7 @@ Public Class TORTERIO_IFC
             ' width 200, depth 300, flange 10 and web 6 at (0,0), they are (-100,-150),
             ' (100,-150), (100,-140), (3,-140), (3,140), (100,140), (100,150), (-100,150),
             ' (-100,140), (-3,140), (-3,-140), (-100,-140).
-            Dim p1 As Point3d = New Point3d(CType(iprofile.Position, IfcAxis2Placement2D).Location.X - OverallWidth / 2, CType(iprofile.Position, IfcAxis2Placement2D).Location.Y - OverallDepth / 2, 0)
+            Dim p1 As Point3d = New Point3d(iprofile.Position.Location.X - OverallWidth / 2, iprofile.Position.Location.Y - OverallDepth / 2, 0)
             Dim p2 As Point3d = New Point3d(p1.X + OverallWidth, p1.Y, 0)
             Dim p3 As Point3d = New Point3d(p2.X, p2.Y + FlangeThickness, 0)
             Dim p4 As Point3d = New Point3d(p3.X - OverallWidth / 2 + WebThickness / 2, p3.Y, 0)
@@ -745,7 +742,7 @@ Public Class TORTERIO_IFC
                     Dim trimmedcurve As IfcTrimmedCurve = CType(segment.ParentCurve, IfcTrimmedCurve)
                     If TypeOf trimmedcurve.BasisCurve Is IfcCircle Then
                         Dim ifccirc As IfcCircle = CType(trimmedcurve.BasisCurve, IfcCircle)
-                        Dim acPos As IfcAxis2Placement2D = CType(CType(ifccirc, IfcConic).Position, IfcAxis2Placement2D)
+                        Dim acPos As IfcAxis2Placement2D = CType(ifccirc.Position, IfcAxis2Placement2D)
                         Dim ipnt = matrix.Transform(IFCHelper.Convert.IFCCartPointToIfcPoint3d(acPos.Location))
                         Dim pnt = CadHelper.IFCPointToAcadPoint3d(ipnt)
                         If Not Create3DElements Then
@@ -776,11 +773,11 @@ Public Class TORTERIO_IFC
                         ' Only the exact reference directions X = -1 and Y = -1 shift the angles,
                         ' by 180° and -90° respectively; any other direction, or none, leaves
                         ' them unchanged.
-                        If (CType(CType(ifccirc, IfcConic).Position, IfcAxis2Placement2D).RefDirection?.X = -1) Then
+                        If (acPos.RefDirection?.X = -1) Then
                             circ.StartAngle = circ.StartAngle + IFCMath.DegreeToRad(180)
                             circ.EndAngle = circ.EndAngle + IFCMath.DegreeToRad(180)
                         End If
-                        If (CType(CType(ifccirc, IfcConic).Position, IfcAxis2Placement2D).RefDirection?.Y = -1) Then
+                        If (acPos.RefDirection?.Y = -1) Then
                             circ.StartAngle = circ.StartAngle + IFCMath.DegreeToRad(-90)
                             circ.EndAngle = circ.EndAngle + IFCMath.DegreeToRad(-90)
                         End If
@@ -789,12 +786,11 @@ Public Class TORTERIO_IFC
                         Dim ap1 As Point2d = New Point2d(circ.StartPoint.X, circ.StartPoint.Y)
                         Dim ap2 As Point2d = New Point2d(circ.EndPoint.X, circ.EndPoint.Y)
 
-                        Dim tmp As Point2d = Nothing
+                        Dim nextPoint As Point2d = Nothing
                         If nextPoints.Count <> 0 Then
-                            tmp = nextPoints.Item(nextPoints.Count - 1)
+                            nextPoint = nextPoints.Item(nextPoints.Count - 1)
                         End If
 
-                        Dim nextPoint As Point2d = tmp
                         Dim bulgeIndexOffset As Integer = -2
                         ' Without a vertex yet, both ends are appended. Otherwise there are three cases.
                         ' If the arc starts at the last vertex, its end is appended. If the arc
@@ -872,8 +868,8 @@ Public Class TORTERIO_IFC
         Dim AcadObjects As New List(Of DBObject)
 
         Dim faceBounds As New Dictionary(Of Xbim.Ifc2x3.TopologyResource.IfcFace, Tuple(Of List(Of Polyline3d), List(Of Polyline3d)))
-        If Not CType(brep, IfcManifoldSolidBrep)?.Outer?.CfsFaces Is Nothing Then
-            For Each ifc_face As IfcFace In CType(CType(brep, IfcManifoldSolidBrep).Outer, IfcConnectedFaceSet).CfsFaces
+        If Not brep?.Outer?.CfsFaces Is Nothing Then
+            For Each ifc_face As IfcFace In brep.Outer.CfsFaces
                 If ifc_face?.Bounds Is Nothing Then
                     Continue For
                 End If
@@ -962,7 +958,7 @@ Public Class TORTERIO_IFC
         ' equal Z the later face wins. Faces without an outer bound are neither compared nor
         ' removed.
         If Not Create3DElements AndAlso faceBounds.Count > 1 Then
-            Dim firstPair = CType(faceBounds, IEnumerable(Of KeyValuePair(Of Xbim.Ifc2x3.TopologyResource.IfcFace, Tuple(Of List(Of Polyline3d), List(Of Polyline3d))))).ElementAt(0)
+            Dim firstPair = faceBounds.ElementAt(0)
             Dim actualPoints3d As List(Of Point3d) = Nothing
             Dim removeList As New List(Of DBObject)
 
@@ -1021,7 +1017,6 @@ Public Class TORTERIO_IFC
                 For Each removeObj In removeList
                     Dim ent As Entity = removeObj
                     CadHelper.DisposeElement(ent, ta, False, True)
-                    removeObj = ent
 
                     AcadObjects.Remove(removeObj)
                 Next
@@ -1370,10 +1365,7 @@ Public Class TORTERIO_IFC
                 ' HOEHE is Z rounded to three places, so 12.34567 becomes 12.346; ToString uses
                 ' the current culture's decimal separator.
                 Dim lvl As Double = Math.Round(ifcpt.z, 3)
-                Dim laywert As String = ifcpt.IfcClass
-                Dim wam As String = ""
-
-                laywert = ifcpt.Code
+                Dim code As String = ifcpt.Code
 
                 Dim blkid = TORTERIOAcTools.BlockRefInsert(ta, modsp, blkName, New Point3d(ifcpt.x, ifcpt.y, ifcpt.z), lay3, New Scale3d(1))
                 Dim blkref = CType(ta.GetObject(blkid, OpenMode.ForWrite), BlockReference)
@@ -1381,10 +1373,10 @@ Public Class TORTERIO_IFC
 
                 TORTERIOAcTools.BlockRefSetAttValue(ta, blkref.AttributeCollection, "BEZ", nameIfcPoint)
                 TORTERIOAcTools.BlockRefSetAttValue(ta, blkref.AttributeCollection, "HOEHE", lvl.ToString)
-                TORTERIOAcTools.BlockRefSetAttValue(ta, blkref.AttributeCollection, "CODE", laywert)
+                TORTERIOAcTools.BlockRefSetAttValue(ta, blkref.AttributeCollection, "CODE", code)
                 ' PNR is the code with trailing '0' and '8' characters removed, plus the
                 ' three-digit counter: code "K20" for the third point gives "K2003".
-                TORTERIOAcTools.BlockRefSetAttValue(ta, blkref.AttributeCollection, "PNR", laywert.TrimEnd("08".ToCharArray) & Format(pointIncrement(ifcpt.IfcClass), "000"))
+                TORTERIOAcTools.BlockRefSetAttValue(ta, blkref.AttributeCollection, "PNR", code.TrimEnd("08".ToCharArray) & Format(pointIncrement(ifcpt.IfcClass), "000"))
 
 
             Next

@@ -135,15 +135,15 @@ Public Class TORTERIO_IFCFuncDefsForExternCalls
                         ' decimal point and stops at the first character it cannot parse. For
                         ' example, "2,50" becomes 2.5 and is then multiplied by
                         ' ElevationMultiplier. Text that is not a number gives 0.
-                        RetHeightMax = Val(CType(curAttributeRef, Teigha.DatabaseServices.DBText).TextString.Replace(",", ".")) * ElevationMultiplier
+                        RetHeightMax = Val(curAttributeRef.TextString.Replace(",", ".")) * ElevationMultiplier
                     ElseIf curAttributeRef.Tag.ToUpper = "HOEHE_MIN".ToUpper Then
-                        RetHeightMin = Val(CType(curAttributeRef, Teigha.DatabaseServices.DBText).TextString.Replace(",", ".")) * ElevationMultiplier
+                        RetHeightMin = Val(curAttributeRef.TextString.Replace(",", ".")) * ElevationMultiplier
                     ElseIf curAttributeRef.Tag.ToUpper = "O_PARAPETHOEHE".ToUpper Then
-                        RetHeightMin = Val(CType(curAttributeRef, Teigha.DatabaseServices.DBText).TextString.Replace(",", ".")) * ElevationMultiplier
+                        RetHeightMin = Val(curAttributeRef.TextString.Replace(",", ".")) * ElevationMultiplier
                     ElseIf curAttributeRef.Tag.ToUpper = "HOEHE_MAX".ToUpper Then
-                        RetHeightMax = Val(CType(curAttributeRef, Teigha.DatabaseServices.DBText).TextString.Replace(",", ".")) * ElevationMultiplier
+                        RetHeightMax = Val(curAttributeRef.TextString.Replace(",", ".")) * ElevationMultiplier
                     ElseIf curAttributeRef.Tag.ToUpper = "DIM_HOEHE".ToUpper Then
-                        RetHeightMax = Val(CType(curAttributeRef, Teigha.DatabaseServices.DBText).TextString.Replace(",", ".")) * ElevationMultiplier
+                        RetHeightMax = Val(curAttributeRef.TextString.Replace(",", ".")) * ElevationMultiplier
                     End If
 
                 End If
