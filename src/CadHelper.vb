@@ -292,7 +292,7 @@ Public Class CadHelper
             If (Not exdobjs Is Nothing) AndAlso (exdobjs.Count > 0) AndAlso (TypeOf (exdobjs(0)) Is Curve) Then
                 pt0 = (TryCast(exdobjs(0), Curve)).StartPoint
             Else
-                pt0 = New Point3d(0.0, 0.0, 0.0)
+                pt0 = Point3d.Origin
             End If
             Using pl As Plane = New Plane(pt0, reg.Normal)
 

@@ -73,11 +73,11 @@ Public Class MeshCreator
                         ' We'll use a couple hardcoded variables
                         ' for holding the calculated bounds and chord
                         ' values to help explain the code
-                        ' Step 6: use solid bounds to calculate 
+                        ' Use solid bounds to calculate
                         ' max node spacing
                         msos.MaxNodeSpacing = (maxWidth / 10000)
 
-                        ' Step 7: set the max-sub-divisions
+                        ' Set the max-sub-divisions
                         msos.MaxSubdivisions = 100000000
 
                         ' Create the filter object, we'll need this
@@ -177,7 +177,7 @@ Public Class MeshCreator
                     ' Let's set the max node spacing
                     ' from the solid bounds
                     msos.MaxNodeSpacing = (maxWidth)
-                    ' Step 7: set the max-sub-divisions
+                    ' Set the max-sub-divisions
                     ' from the given parameter
                     msos.MaxSubdivisions = CUInt(maxSubdivisions)
 

@@ -331,7 +331,7 @@ Public Class TORTERIO_IFC
                                                 Dim obj As Entity = CType(ta.GetObject(acadObj.ObjectId, OpenMode.ForWrite), Entity)
                                                 ' Lines on TORTERIO_IFC_Line_EXV keep that layer
                                                 ' instead of taking the type layer.
-                                                If TypeOf obj Is Line AndAlso obj.Layer = "TORTERIO_IFC_Line_EXV" Then
+                                                If TypeOf obj Is Line AndAlso obj.Layer = CadHelper.ExtrusionLineLayerName Then
                                                     Continue For
                                                 End If
                                                 obj.LayerId = layer
@@ -521,9 +521,9 @@ Public Class TORTERIO_IFC
         Dim dir As Vector3d = CadHelper.IFCVectorToAcadVector3d(v)
 
         Dim angle As Double = 0
-        Dim xAxis As Vector3d = New Vector3d(1, 0, 0)
-        Dim yAxis As Vector3d = New Vector3d(0, 1, 0)
-        Dim zAxis As Vector3d = New Vector3d(0, 0, 1)
+        Dim xAxis As Vector3d = Vector3d.XAxis
+        Dim yAxis As Vector3d = Vector3d.YAxis
+        Dim zAxis As Vector3d = Vector3d.ZAxis
 
         Dim plmxCad As Matrix3d = CadHelper.GetCadMatrix(matrix)
         Dim pmx As Matrix3d = Matrix3d.Identity
@@ -618,7 +618,7 @@ Public Class TORTERIO_IFC
             If Not rect.Position.RefDirection Is Nothing Then
                 angle = Math.Atan2(rect.Position.RefDirection.Y, rect.Position.RefDirection.X)
             End If
-            agmx = Matrix3d.Rotation(angle, New Vector3d(0, 0, 1), CadHelper.IFCPointToAcadPoint3d(coordPnt))
+            agmx = Matrix3d.Rotation(angle, Vector3d.ZAxis, CadHelper.IFCPointToAcadPoint3d(coordPnt))
 
 
             If Not Create3DElements Then
@@ -1399,7 +1399,7 @@ Public Class TORTERIO_IFC
 
             Dim block As BlockTableRecord = New BlockTableRecord
             block.Name = m_ErrorBlockName
-            block.Origin = New Point3d(0, 0, 0)
+            block.Origin = Point3d.Origin
             m_ErrorBlockDef = block
             blkTable.Add(m_ErrorBlockDef)
             ta.AddNewlyCreatedDBObject(m_ErrorBlockDef, True)
