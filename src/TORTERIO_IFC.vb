@@ -62,7 +62,6 @@ Public Class TORTERIO_IFC
             ' Keyed by entity label; parts of an aggregate are merged under their parent's label.
             Dim torterioObjects As New Dictionary(Of Integer, TorterioIfcBase)
             Dim importedIfcObjectDic As New Dictionary(Of Type, Dictionary(Of Integer, IfcProduct))
-            Dim layerDict As New Dictionary(Of String, ObjectId)
             Dim blkDic As New Dictionary(Of Type, List(Of BlockReference))
 
             Dim mod_sp As BlockTableRecord
@@ -637,7 +636,6 @@ Public Class TORTERIO_IFC
             Dim circProfile As IfcCircleProfileDef = CType(areaSolid.SweptArea, IfcCircleProfileDef)
             Dim coordPnt As XbimPoint3D = IFCHelper.Convert.IFCCartPointToIfcPoint3d(circProfile.Position.Location)
             Dim radius As Double = circProfile.Radius.Value
-            Dim refPnt = coordPnt
             If Not Create3DElements Then
                 coordPnt = New XbimPoint3D(coordPnt.X, coordPnt.Y, 0)
             End If
@@ -1035,9 +1033,7 @@ Public Class TORTERIO_IFC
 
         Dim AcadObjects As New List(Of DBObject)
         Dim MappingTargetMatrix As XbimMatrix3D = item.MappingTarget.ToMatrix3D()
-        Dim mappingTargetMx As Matrix3d = CadHelper.GetCadMatrix(MappingTargetMatrix)
         Dim m As XbimMatrix3D = matrix * MappingTargetMatrix
-        Dim xfmx As Matrix3d = CadHelper.GetCadMatrix(m)
 
         If Not item.MappingSource Is Nothing AndAlso Not item.MappingSource.MappedRepresentation Is Nothing AndAlso Not item.MappingSource.MappedRepresentation.Items Is Nothing Then
             For Each mappedItem In item.MappingSource.MappedRepresentation.Items
@@ -1055,7 +1051,6 @@ Public Class TORTERIO_IFC
                     Dim shellBasedElements As List(Of DBObject) = IfcShellBasedSurfaceModelToCad(product, mappedItem, m, modsp, ta, layerId)
                     AcadObjects.AddRange(shellBasedElements)
                 ElseIf TypeOf mappedItem Is IfcFaceBasedSurfaceModel Then
-                    Dim fm As IfcFaceBasedSurfaceModel = mappedItem
                     Dim faceBasedElements As List(Of DBObject) = IfcFaceBasedSurfaceModelToCad(product, mappedItem, m, modsp, ta, layerId)
                     AcadObjects.AddRange(faceBasedElements)
                 ElseIf TypeOf mappedItem Is IfcGeometricSet Then

@@ -224,7 +224,7 @@ Public Class TORTERIO_IFCFuncDefsForExternCalls
             dialogInFile.CheckPathExists = True
             dialogInFile.DefaultExt = "ifc"
             dialogInFile.Filter = "IFC-Files (*.ifc)|*.ifc"
-            Dim resOutFile As DialogResult
+            Dim resInFile As DialogResult
             If String.IsNullOrEmpty(My.Settings.IFCFileSelectedPreviously) = False Then
                 Dim dirInitial As String = My.Computer.FileSystem.GetFileInfo(My.Settings.IFCFileSelectedPreviously).DirectoryName
                 If My.Computer.FileSystem.DirectoryExists(dirInitial) = False Then
@@ -238,8 +238,8 @@ Public Class TORTERIO_IFCFuncDefsForExternCalls
             Else
                 dialogInFile.InitialDirectory = My.Computer.FileSystem.SpecialDirectories.Desktop
             End If
-            resOutFile = dialogInFile.ShowDialog
-            If resOutFile = DialogResult.OK Then
+            resInFile = dialogInFile.ShowDialog
+            If resInFile = DialogResult.OK Then
                 Dim fileName As String = dialogInFile.FileName
                 ' The chosen file is returned and remembered only if it exists. Otherwise an empty
                 ' string is returned.
