@@ -872,8 +872,6 @@ Public Class TORTERIO_IFC
                     Continue For
                 End If
 
-                Dim facePolylineList As List(Of Polyline3d) = New List(Of Polyline3d)
-                Dim faceNegativBoundsPolylineList As List(Of Polyline3d) = New List(Of Polyline3d)
                 faceBounds.Add(ifc_face, New Tuple(Of List(Of Polyline3d), List(Of Polyline3d))(New List(Of Polyline3d), New List(Of Polyline3d)))
 
 
@@ -933,14 +931,11 @@ Public Class TORTERIO_IFC
                         ' IfcFaceOuterBound derives from IfcFaceBound, so it must be tested first;
                         ' swapping these checks would treat outer bounds as holes.
                         If TypeOf ifc_face_bound Is IfcFaceOuterBound Then
-                            facePolylineList.Add(polyl3d)
                             faceBounds(ifc_face).Item1.Add(polyl3d)
                         ElseIf TypeOf ifc_face_bound Is IfcFaceBound Then
-                            faceNegativBoundsPolylineList.Add(polyl3d)
                             polyl3d.Color = CadHelper.SubtractColor
                             faceBounds(ifc_face).Item2.Add(polyl3d)
                         Else
-                            facePolylineList.Add(polyl3d)
                             faceBounds(ifc_face).Item1.Add(polyl3d)
                         End If
 
@@ -1129,8 +1124,8 @@ Public Class TORTERIO_IFC
         Dim AcadObjects As New List(Of DBObject)
 
         If Not item.FbsmFaces Is Nothing AndAlso item.FbsmFaces.Count > 0 Then
-            For Each itm1 As IfcConnectedFaceSet In item.FbsmFaces
-                For Each face As IfcFace In itm1.CfsFaces
+            For Each faceSet As IfcConnectedFaceSet In item.FbsmFaces
+                For Each face As IfcFace In faceSet.CfsFaces
                     AcadObjects.AddRange(IfcFaceToCad(product, face, matrix, modsp, ta, layerId))
                 Next
             Next
