@@ -410,7 +410,7 @@ Public Class CadHelper
 
         ''' <summary>
         ''' Non-arc curves return 0, meaning a straight segment. When the start angle exceeds the
-        ''' end angle, 2π (8·atan(1)) is subtracted from the start. Example: start 3π/2, end π/2
+        ''' end angle, 2π is subtracted from the start. Example: start 3π/2, end π/2
         ''' gives a start of −π/2, a sweep of π and a bulge of tan(π/4) = 1.
         ''' </summary>
         Public Shared Function BulgeFromCurve(ByVal cv As Curve, ByVal clockwise As Boolean) As Double
@@ -419,7 +419,7 @@ Public Class CadHelper
             If Not arcCurve Is Nothing Then
                 Dim saarc As Double
                 If arcCurve.StartAngle > arcCurve.EndAngle Then
-                    saarc = arcCurve.StartAngle - 8 * Math.Atan(1)
+                    saarc = arcCurve.StartAngle - 2 * Math.PI
                 Else
                     saarc = arcCurve.StartAngle
                 End If
