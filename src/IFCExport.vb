@@ -371,34 +371,34 @@ Public Class IFCExport
                                 End If
                             Next
                             If regions.Count > 0 Then
+                                Dim bottom As Region = Nothing
                                 Dim top As Region = Nothing
-                                Dim lower As Region = Nothing
                                 For Each reg In regions
-                                    If top Is Nothing Then
-                                        top = reg
+                                    If bottom Is Nothing Then
+                                        bottom = reg
                                     Else
-                                        If reg.GeometricExtents.MaxPoint.Z < top.GeometricExtents.MaxPoint.Z Then
-                                            top = reg
+                                        If reg.GeometricExtents.MaxPoint.Z < bottom.GeometricExtents.MaxPoint.Z Then
+                                            bottom = reg
                                         End If
                                     End If
 
-                                    If lower Is Nothing Then
-                                        lower = reg
+                                    If top Is Nothing Then
+                                        top = reg
                                     Else
-                                        If reg.GeometricExtents.MaxPoint.Z > lower.GeometricExtents.MaxPoint.Z Then
-                                            lower = reg
+                                        If reg.GeometricExtents.MaxPoint.Z > top.GeometricExtents.MaxPoint.Z Then
+                                            top = reg
                                         End If
                                     End If
                                 Next
 
-                                If Not top Is Nothing Then
+                                If Not bottom Is Nothing Then
                                     '' Höhe des obersten Regions
                                     Dim height As Double = 3
-                                    If Not lower Is Nothing Then
-                                        height = lower.GeometricExtents.MaxPoint.Z - top.GeometricExtents.MinPoint.Z
+                                    If Not top Is Nothing Then
+                                        height = top.GeometricExtents.MaxPoint.Z - bottom.GeometricExtents.MinPoint.Z
                                     End If
                                     Dim extObjects As New DBObjectCollection()
-                                    top.Explode(extObjects)
+                                    bottom.Explode(extObjects)
 
                                     If Not extObjects Is Nothing AndAlso extObjects.Count > 0 Then
                                         Dim points As New List(Of IfcCartesianPoint)
@@ -440,17 +440,17 @@ Public Class IFCExport
                                 Next
 
                                 If regions.Count > 0 Then
-                                    Dim top As Region = Nothing
+                                    Dim bottom As Region = Nothing
                                     For Each reg In regions
-                                        If top Is Nothing Then
-                                            top = reg
+                                        If bottom Is Nothing Then
+                                            bottom = reg
                                         Else
-                                            If reg.GeometricExtents.MaxPoint.Z < top.GeometricExtents.MaxPoint.Z Then
-                                                top = reg
+                                            If reg.GeometricExtents.MaxPoint.Z < bottom.GeometricExtents.MaxPoint.Z Then
+                                                bottom = reg
                                             End If
                                         End If
                                     Next
-                                    If Not top Is Nothing Then
+                                    If Not bottom Is Nothing Then
                                         '' Höhe des obersten Regions
                                         Dim height As Double = 3
                                         Dim value = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(ta, blk.AttributeCollection, "RAUM_HOEHE")
@@ -461,7 +461,7 @@ Public Class IFCExport
                                             height = CDbl(value) / 100
                                         End If
                                         Dim extObjects As New DBObjectCollection()
-                                        top.Explode(extObjects)
+                                        bottom.Explode(extObjects)
 
                                         If Not extObjects Is Nothing AndAlso extObjects.Count > 0 Then
                                             Dim points As New List(Of IfcCartesianPoint)
